@@ -241,6 +241,12 @@ Public Class Core
             ShowMessage(ex.Message, True)
         End Try
     End Sub
+    Private Shared Sub AddMenu()
+        ZalmeniaBar = appInfo.WordApp.CommandBars.Add("Zalmenia", MsoBarPosition.msoBarTop, False, True)
+        AddMenuBarItems()
+        AddHandler cmbSaveToZalmenia.Click, AddressOf OnZalmeniaSave_Click
+        AddHandler cmbAboutAddin.Click, AddressOf cmbAbout_Click
+    End Sub
     Private Shared Sub AddMenuBarItems(Optional ByVal cmb1 As CommandBar = Nothing)
         Try
             cmbSaveToZalmenia = ZalmeniaBar.Controls.Add(MsoControlType.msoControlButton, Type.Missing, Type.Missing, Type.Missing, True)
@@ -436,7 +442,7 @@ Public Class Core
                 Try
 
                     'getting the https upload file
-                    GetCreds(mdlZalmenia.CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                    GetCreds()
                     Dim oxmldoc As New XmlDocument
                     oxmldoc.Load(mdlZalmenia.CUAppDATA & "\Zalmenia\zalmenia_config.xml")
                     theSoket = oxmldoc.SelectSingleNode("//sec_soket").InnerText

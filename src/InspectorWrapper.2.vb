@@ -82,7 +82,7 @@ Partial Public Class InspectorWrapper
 
     End Sub
 
-    Private Sub CurrentInsp_Close()
+    Private Sub CurrentInsp_Close() Handles CurrentInsp.Close
         On Error Resume Next
         RemoveToolbar1()
         If Not CurrentMail Is Nothing Then
@@ -353,9 +353,9 @@ Partial Public Class InspectorWrapper
                             If aUrl.StartsWith("http://", StringComparison.Ordinal) Then
                                 strUrl = aUrl.Substring(7, aUrl.Length - 7)
                             End If
-                            uname = Decrypt(aDocument.SelectSingleNode("//user").InnerText, "YOUR_CONFIG_KEY")
-                            pkey = Decrypt(aDocument.SelectSingleNode("//Password").InnerText, "YOUR_CONFIG_KEY")
-                            cmpcd = Decrypt(aDocument.SelectSingleNode("//CompanyID").InnerText, "YOUR_CONFIG_KEY")
+                            uname = Decrypt(aDocument.SelectSingleNode("//user").InnerText, EncrKey)
+                            pkey = Decrypt(aDocument.SelectSingleNode("//Password").InnerText, EncrKey)
+                            cmpcd = Decrypt(aDocument.SelectSingleNode("//CompanyID").InnerText, EncrKey)
                             FrameWidth = aDocument.SelectSingleNode("//FrameWidth").InnerText
                             PHeight = aDocument.SelectSingleNode("//PopupHeight").InnerText
                             PWidth = aDocument.SelectSingleNode("//PopupWidth").InnerText
@@ -449,7 +449,7 @@ Partial Public Class InspectorWrapper
     End Sub
 
 
-    Private Sub CurrentMail_Open(ByRef Cancel As Boolean)
+    Private Sub CurrentMail_Open(ByRef Cancel As Boolean) Handles CurrentMail.Open
 
         Dim evdsi As String
 
@@ -896,9 +896,7 @@ attSkip:
                             Dim olmail As Outlook.MailItem = appInfo.OutlookApp.ActiveInspector.CurrentItem
 
                             Dim safeMail As Redemption.SafeMailItem
-                            Dim theid As New Guid("741BEEFD-AEC0-4AFF-84AF-4F61D15F5526")
-
-                            safeMail = System.Activator.CreateInstance(System.Type.GetTypeFromCLSID(theid))
+                            safeMail = CreateObject("Redemption.SafeMailItem")
                             safeMail.Item = olmail
 
                             Dim internetHeader As String = ""

@@ -17,6 +17,36 @@ Public Class OfficeVersion
 
 #End Region
 
+    Public Sub New(ByVal application As Object)
+        Try
+            _appName = application.Name
+            _appVersion = application.Version
+            _good = True
+            If TypeOf application Is Outlook.Application Then
+                _outlookRef = application
+                m_inspectors = _outlookRef.Inspectors
+                m_wrappedInspectors = New Dictionary(Of Guid, OutlookInspectorWrapper)
+                AddHandler m_inspectors.NewInspector, AddressOf WrapInspector
+            ElseIf TypeOf application Is Word.Application Then
+                _wordRef = application
+            ElseIf TypeOf application Is Excel.Application Then
+                _excelRef = application
+            End If
+        Catch ex As Exception
+            _good = False
+        End Try
+    End Sub
+
+    Public Sub Cleanup()
+        If m_inspectors IsNot Nothing Then RemoveHandler m_inspectors.NewInspector, AddressOf WrapInspector
+        m_inspectors = Nothing
+        m_wrappedInspectors = Nothing
+        _outlookRef = Nothing
+        _wordRef = Nothing
+        _excelRef = Nothing
+        _good = False
+    End Sub
+
     Public ReadOnly Property ExcelApp() As Excel.Application
         Get
             If _good Then

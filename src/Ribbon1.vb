@@ -20,8 +20,8 @@ Public Class Ribbon1
     Friend WithEvents CurrentExplorer As Microsoft.Office.Interop.Outlook.Explorer
     Private myActionsButtons() As Microsoft.Office.Tools.Ribbon.RibbonButton
     Shared ZalmeniaButtonNavigator As XmlNodeList
-    Private ribbon As Microsoft.Office.Core.IRibbonUI
-    Public ProfileName As String
+    Friend Shared ribbon As Microsoft.Office.Core.IRibbonUI
+    Public Shared ProfileName As String
     Dim progress As theProgress
 
     Public Sub OnLoad(ByVal ribbonUI As Microsoft.Office.Core.IRibbonUI)
@@ -581,7 +581,7 @@ GotoNextAtt:
 #Region "Helpers"
 
     Public Sub New()
-
+        Application = Globals.ThisAddIn.Application
     End Sub
 
 
@@ -1094,9 +1094,9 @@ GotoNextAtt:
                             mdlZalmenia.strUrl = strLoad.Substring(7, strLoad.Length - 7)
                         End If
 
-                        mdlZalmenia.uname = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//user").InnerText, "DECRYPTION_KEY_PLACEHOLDER")
-                        mdlZalmenia.pkey = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//Password").InnerText, "DECRYPTION_KEY_PLACEHOLDER")
-                        mdlZalmenia.cmpcd = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//CompanyID").InnerText, "DECRYPTION_KEY_PLACEHOLDER")
+                        mdlZalmenia.uname = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//user").InnerText, EncrKey)
+                        mdlZalmenia.pkey = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//Password").InnerText, EncrKey)
+                        mdlZalmenia.cmpcd = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//CompanyID").InnerText, EncrKey)
                         mdlZalmenia.FrameWidth = objCon.SelectSingleNode("//FrameWidth").InnerText
 
                         mdlZalmenia.PHeight = objCon.SelectSingleNode("//PopupHeight").InnerText

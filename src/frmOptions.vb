@@ -16,13 +16,13 @@ Public Class frmOptions
             If System.IO.File.Exists(CUAppDATA + "\Zalmenia\csaddin.xml") Then
                 doc.Load(CUAppDATA + "\Zalmenia\csaddin.xml")
                 If doc.SelectSingleNode("//user").InnerText <> "" Then
-                    txtUserName.Text = Decrypt(doc.SelectSingleNode("//user").InnerText, "<encryption-key>")
+                    txtUserName.Text = Decrypt(doc.SelectSingleNode("//user").InnerText, EncrKey)
                 End If
                 If doc.SelectSingleNode("//Password").InnerText <> "" Then
-                    txtPassword.Text = Decrypt(doc.SelectSingleNode("//Password").InnerText, "<encryption-key>")
+                    txtPassword.Text = Decrypt(doc.SelectSingleNode("//Password").InnerText, EncrKey)
                 End If
                 If doc.SelectSingleNode("//CompanyID").InnerText <> "" Then
-                    txtCompanyID.Text = Decrypt(doc.SelectSingleNode("//CompanyID").InnerText, "<encryption-key>")
+                    txtCompanyID.Text = Decrypt(doc.SelectSingleNode("//CompanyID").InnerText, EncrKey)
                 End If
                 If doc.SelectSingleNode("//URL").InnerText <> "" Then
                     txtZalmeniaURL.Text = doc.SelectSingleNode("//URL").InnerText
@@ -88,8 +88,8 @@ Public Class frmOptions
                     doc.SelectSingleNode("//Profile").InnerText = ComboBox1.SelectedItem.ToString
                     doc.Save(CUAppDATA + "\Zalmenia\csaddin.xml")
 
-                    Outlook2010_Ribbon.currentProfileName = ComboBox1.SelectedItem.ToString
-                    Outlook2010_Ribbon.ribbon.Invalidate()
+                    Ribbon1.ProfileName = ComboBox1.SelectedItem.ToString
+                    Ribbon1.ribbon.Invalidate()
                 End If
                 doc = New XmlDocument
             Catch ex As Exception
@@ -104,13 +104,13 @@ Public Class frmOptions
 
                 USERNAME = doc.CreateNode(XmlNodeType.Element, "user", "")
 
-                USERNAME.InnerText = Encrypt(txtUserName.Text, "<encryption-key>")
+                USERNAME.InnerText = Encrypt(txtUserName.Text, EncrKey)
 
                 USERKEY = doc.CreateNode(XmlNodeType.Element, "Password", "")
-                USERKEY.InnerText = Encrypt(txtPassword.Text, "<encryption-key>")
+                USERKEY.InnerText = Encrypt(txtPassword.Text, EncrKey)
 
                 COMPANY_ID = doc.CreateNode(XmlNodeType.Element, "CompanyID", "")
-                COMPANY_ID.InnerText = Encrypt(txtCompanyID.Text, "<encryption-key>")
+                COMPANY_ID.InnerText = Encrypt(txtCompanyID.Text, EncrKey)
                 Dim LOGIN_URL As XmlNode
                 LOGIN_URL = doc.CreateNode(XmlNodeType.Element, "URL", "")
                 LOGIN_URL.InnerText = txtZalmeniaURL.Text

@@ -12,7 +12,7 @@ Module mdlZalmenia
     Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     Public Const SW_SHOWMAXIMIZED = 3
     Public AppPath As String = System.AppDomain.CurrentDomain.BaseDirectory.ToString
-    Public CUAppDATA As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData.ToString.Substring(0, My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData.ToString.LastIndexOf("\"))
+    Public CUAppDATA As String = IO.Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData)
     Public tmpFldr As String = My.Computer.FileSystem.SpecialDirectories.Temp
     Public ZalmeniaMailMessageClass As String = "IPM.Note.Zalmenia1"
     Public logSent As Boolean = False
