@@ -473,7 +473,7 @@ Partial Public Class InspectorWrapper
     Private Sub ShowProgressBar()
         Try
             progress = New theProgress
-            progress.ShowDialog()
+            progress.Show()
         Catch ex As Exception
             Addtrace("Err ShwPrgBar: " & ex.Message)
         End Try
@@ -501,8 +501,6 @@ Partial Public Class InspectorWrapper
         Dim browserForm As cb = Nothing
         Dim mailId As String = ""
 
-        Dim thnd As New Thread(AddressOf ShowProgressBar)
-
         Dim theEmailID As String = ""
 
         If Not Initialized() Then
@@ -512,12 +510,6 @@ Partial Public Class InspectorWrapper
             MessageBox.Show("Processing this email is not allowed. This is not standard email message.", "Zalmenia")
             Exit Sub
         End If
-
-        Try
-            thnd = New Thread(AddressOf ShowProgressBar)
-        Catch ex As Exception
-            Addtrace("Error while instatiating Thread Obj - " & ex.Message)
-        End Try
 
         Dim redSafeMail As Object
         Dim MailObject As Object
@@ -587,8 +579,7 @@ Partial Public Class InspectorWrapper
                     MsgBox("This is not standard email message.", MsgBoxStyle.Information, "Zalmenia")
                     Exit Sub
                 End If
-                thnd.Start()
-                thnd.IsBackground = True
+                ShowProgressBar()
                 mailId = CurrentInsp.CurrentItem.EntryID.ToString.Substring((mailId.Length / 2))
 
                 Dim getFolderExists As String = ""
@@ -961,9 +952,7 @@ attSkip4:
 
             Try
 
-                If thnd.IsAlive = True Then
-                    thnd.Abort()
-                End If
+                progress.Close()
 
             Catch ex As Exception
                 MessageBox.Show("Unble to open Zalmenia popup: " & ex.Message, "Zalmenia")
@@ -972,7 +961,6 @@ attSkip4:
             If Not browserForm Is Nothing Then
                 browserForm = Nothing
             End If
-            thnd = Nothing
             Dim logMessage As String = ""
             If ifFldrErr = True Then
                 logMessage = logMessage & "Error occured while checking for folder in server." & vbNewLine

@@ -43,7 +43,7 @@ Partial Public Class InspectorWrapper
         End If
         ReDim myActionsButtons1(nodes.Count - 1)
         For i As Integer = 0 To nodes.Count - 1
-            myActionsButtons1(i) = tempComandBar.Controls.Add(MsoControlType.msoControlButton, , , 1, True)
+            myActionsButtons1(i) = tempComandBar.Controls.Add(MsoControlType.msoControlButton, , , i + 1, True)
             myActionsButtons1(i).Caption = nodes(i).Attributes.GetNamedItem("label").Value
             myActionsButtons1(i).Tag = nodes(i).Attributes.GetNamedItem("id").Value & ":" & nodes(i).Attributes.GetNamedItem("content").Value
             myActionsButtons1(i).Style = MsoButtonStyle.msoButtonCaption

@@ -118,7 +118,6 @@ Public Class Ribbon1
         Dim tmpEnId As String = ""
         Dim tmpHTMLB As String
         Dim popframe As cb
-        Dim taskThread As Threading.Thread = New Thread(AddressOf ShowProgressBar)
         Dim mail1 As Microsoft.Office.Interop.Outlook.MailItem
         If control.Context.ToString = "Microsoft.Office.Interop.Outlook.ExplorerClass" Then
             Dim myExplorer1 As Microsoft.Office.Interop.Outlook.Explorer
@@ -172,8 +171,7 @@ Public Class Ribbon1
                 Exit Sub
 
             End If
-            taskThread.Start()
-            taskThread.IsBackground = True
+            ShowProgressBar()
 
 
             stringMailID = mail1.EntryID.ToString.Substring(stringMailID.Length / 2)
@@ -194,7 +192,7 @@ Public Class Ribbon1
                 If ex.Message = "Unable to connect to the remote server" Then
                     MessageBox.Show("Please check your internet connection.", "Zalmenia")
                     Try
-                        taskThread.Abort()
+                        progress.Close()
                     Catch ex1 As Exception
                         Addtrace("Err_Abrt_Thrd: " & ex1.Message)
                     End Try
@@ -497,8 +495,7 @@ GotoNextAtt:
         Finally
 
             Try
-                If taskThread.IsAlive Then taskThread.Abort()
-                taskThread = Nothing
+                If progress IsNot Nothing Then progress.Close()
             Catch ex As Exception
                 Addtrace("EXPL_ERR_ABORT_THRD: " & ex.Message)
             End Try
@@ -1061,7 +1058,7 @@ GotoNextAtt:
     Sub ShowProgressBar()
 
         progress = New theProgress
-        progress.ShowDialog()
+        progress.Show()
 
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.IO
-
 Public Class cb
     Public RedirectToUrl As String
 
@@ -22,12 +20,12 @@ Public Class cb
                 If Not strLoad.Contains("<config>") Then
                     MessageBox.Show("You have entered wrong credentials in Options. XML not downloaded.")
                 Else
-                    File.WriteAllText(CUAppDATA & "\Zalmenia\" & "zalmenia_config.xml", strLoad)
+                    IO.File.WriteAllText(CUAppDATA & "\Zalmenia\" & "zalmenia_config.xml", strLoad)
                     MsgBox("Outlook Profiles downloaded successfully.", MsgBoxStyle.Information, "Zalmenia")
                 End If
             ElseIf downloadeventxmlfile = 1 Then
                 downloadeventxmlfile = 0
-                File.WriteAllText(CUAppDATA & "\Zalmenia\" & "Scheduled_events.xml", strLoad)
+                IO.File.WriteAllText(CUAppDATA & "\Zalmenia\" & "Scheduled_events.xml", strLoad)
             End If
         Catch ex As Exception
             MessageBox.Show("Error occured while downloading XML file." & vbNewLine & "Details: " & ex.Message, "Zalmenia")

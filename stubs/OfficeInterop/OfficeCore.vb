@@ -3,8 +3,6 @@
 ' need COM and Office, which Mono lacks. Command bars hold their controls; a button's Execute
 ' raises its Click, which is how the host clicks a bar button. The host implements IRibbonUI and
 ' IRibbonControl when it renders the ribbon XML.
-Imports System.Collections
-Imports System.Collections.Generic
 
 ' Optional arguments of the Office methods come as Nothing or Type.Missing when not given.
 Friend Module StubArgs

@@ -6,14 +6,6 @@
 ' shows; the other is reached through the interface, as with the real assemblies:
 ' CType(app, _Application).Quit / ApplicationEvents_11_Event.Quit, CType(insp, _Inspector).Close,
 ' CType(expl, _Explorer).Close, ItemEvents_10_Event.Send.
-Imports System.Collections
-Imports System.Collections.Generic
-Imports System.IO
-Imports System.Net
-Imports System.Runtime.InteropServices
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports Microsoft.VisualBasic
 
 Namespace Microsoft.Office.Interop.Outlook
 

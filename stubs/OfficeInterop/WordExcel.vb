@@ -1,8 +1,6 @@
 ' Stand-in for the Word and Excel object models (Microsoft.Office.Interop.Word / .Excel); the real
 ' interop assemblies need COM, which Mono lacks. Only what Core's "Save to Zalmenia" for Word and
 ' Excel compiles against; that part has no place in this program.
-Imports System.Collections.Generic
-Imports System.IO
 
 Namespace Microsoft.Office.Interop.Word
 

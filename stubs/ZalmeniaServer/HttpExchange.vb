@@ -5,10 +5,6 @@
 ' Content-Length body), accepts both "/path" and "http://host/path" targets, and answers with
 ' Content-Length and "Connection: close". It also takes a multipart/form-data body apart.
 
-Imports System.Collections.Generic
-Imports System.IO
-Imports System.Net
-Imports System.Text
 
 Public Class HttpExchange
     Public Method As String = ""

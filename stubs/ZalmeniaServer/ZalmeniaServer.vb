@@ -23,12 +23,6 @@
 '   GET  /support/downloads/<name>                     -> downloads/<name>
 '   anything else -> 404
 
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports System.Threading
-Imports System.Xml
 
 Public Module ZalmeniaServer
     Private DataFolder As String
