@@ -7,7 +7,8 @@ Partial Public Class InspectorWrapper
     Private Sub CreateToolbarForReadMail(ByVal inspector As Outlook.Inspector)
         If flagCreated Then Exit Sub
         tempComandBar = inspector.CommandBars.Add(strZalmeNia, MsoBarPosition.msoBarTop, False, True)
-        GenerateProfileButtons1(ZalmeniaButtonNavigator)
+        'No profile chosen, or the chosen one is not in the config: no action buttons, as on the ribbon
+        If ZalmeniaButtonNavigator IsNot Nothing AndAlso ZalmeniaButtonNavigator.Count > 0 AndAlso ZalmeniaButtonNavigator(0).Name = "button" Then GenerateProfileButtons1(ZalmeniaButtonNavigator)
 
         OptionDropDown = tempComandBar.Controls.Add(MsoControlType.msoControlPopup, , , , True)
         OptionDropDown.Caption = "Profiles"

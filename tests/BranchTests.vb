@@ -132,6 +132,27 @@ Public Class BranchTests
             End Sub)
     End Sub
 
+    <Fact> Public Sub OpenedMailToolbar_ChosenProfileMissingOrNoSettings_BarKeepsProfilesOptionsAbout()
+        Run(Sub()
+                Account()
+                For Each newUser As Boolean In {False, True}
+                    Dim o As New Olk("12.0.0.0")
+                    Dim m As Outlook.MailItem = o.Mail()
+                    o.Start()
+                    m.Display()
+                    Dim bar As CommandBar = m.GetInspector.CommandBars("Zalmenia Inc.")
+                    Assert.Equal({"Profiles", "Options", "About"}, bar.Controls.Cast(Of CommandBarControl)().Select(Function(c) c.Caption))
+                    If Not newUser Then
+                        CType(CType(bar.Controls("Profiles"), CommandBarPopup).Controls("Inbox"), CommandBarButton).Execute()
+                        Assert.Equal("Save to Zalmenia", bar.Controls(1).Caption)
+                        Assert.Equal("Inbox", Setting("Profile"))
+                        File.Delete(Home & "/csaddin.xml")
+                    End If
+                    CType(m.GetInspector, Outlook._Inspector).Close(Outlook.OlInspectorClose.olDiscard)
+                Next
+            End Sub)
+    End Sub
+
     <Fact> Public Sub Ribbon_NoAccountHasNoActionButtons_BrokenConfigFallsBackToStaticXml()
         Run(Sub()
                 Dim o As Olk = New Olk().Start()

@@ -199,6 +199,7 @@ Public Module H
         File.Delete(Data & "/server.log")
         LanteRa.mdlZalmenia.strUrl = "" : LanteRa.mdlZalmenia.logSent = False
         LanteRa.InspectorHelperClass.InspectorsList.Clear()
+        GetType(LanteRa.InspectorWrapper).GetField("ZalmeniaButtonNavigator", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
     End Sub
 
     ' csaddin.xml as Settings writes it.

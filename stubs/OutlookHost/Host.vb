@@ -95,7 +95,7 @@ Public Class MainWindow
     Inherits Form
     Private ReadOnly Explorer As Outlook.Explorer
     Private ReadOnly Folders As New ListBox With {.Dock = DockStyle.Left, .Width = 120, .IntegralHeight = False}
-    Private ReadOnly Mails As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}
+    Private ReadOnly Mails As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = True, .HideSelection = False}
     Private ReadOnly Tick As New Timer With {.Interval = 1000}
     Private Listed As String = ""
     Private Loading As Boolean
@@ -142,29 +142,34 @@ Public Class MainWindow
         Next
         If now = Listed Then Return
         Listed = now
-        Dim selected As Object = If(Mails.SelectedItems.Count > 0, Mails.SelectedItems(0).Tag, Nothing)
+        Dim selected As List(Of Object) = Mails.SelectedItems.Cast(Of ListViewItem).Select(Function(r) r.Tag).ToList()
         Loading = True
         Mails.BeginUpdate()
         Mails.Items.Clear()
         For Each m As Object In Folder().Items
             Dim row As New ListViewItem({m.SenderName, m.Subject, CDate(m.ReceivedTime).ToString("yyyy-MM-dd HH:mm"), If(m.Attachments.Count > 0, CStr(m.Attachments.Count), "")}) With {.Tag = m}
             Mails.Items.Add(row)
-            If m Is selected Then row.Selected = True
+            If selected.Contains(m) Then row.Selected = True
         Next
         Mails.EndUpdate()
         Loading = False
-        If selected IsNot Nothing AndAlso Mails.SelectedItems.Count = 0 Then MailClicked(Nothing, Nothing)
+        If Mails.SelectedItems.Count < selected.Count Then MailClicked(Nothing, Nothing)
     End Sub
 
     Private Sub MailClicked(ByVal sender As Object, ByVal e As EventArgs)
         If Loading Then Return
         Explorer.ClearSelection()
-        If Mails.SelectedItems.Count > 0 Then Explorer.AddToSelection(Mails.SelectedItems(0).Tag)
+        For Each row As ListViewItem In Mails.SelectedItems
+            Explorer.AddToSelection(row.Tag)
+        Next
     End Sub
 
+    ' Opens the mail under the mouse.
     Private Sub MailOpened(ByVal sender As Object, ByVal e As EventArgs)
-        If Mails.SelectedItems.Count = 0 Then Return
-        Dim mail As Outlook.MailItem = Mails.SelectedItems(0).Tag
+        Dim at As Drawing.Point = Mails.PointToClient(Cursor.Position)
+        Dim row As ListViewItem = Mails.GetItemAt(at.X, at.Y)
+        If row Is Nothing Then Return
+        Dim mail As Outlook.MailItem = row.Tag
         mail.Display()
         MailWindow.Open(mail.GetInspector)
     End Sub
