@@ -110,8 +110,8 @@ Public Class Core
 
             newVersion = myFile
 
-            Dim nVersion As Double = Convert.ToDouble(newVersion.Substring(0, 3))
-            Dim cVersion As Double = Convert.ToDouble(currentVersion.Substring(0, 3))
+            Dim nVersion As Version = New Version(newVersion.Trim())
+            Dim cVersion As Version = New Version(currentVersion)
 
             If (nVersion > cVersion) Then
                 Dim diag As DialogResult
@@ -219,6 +219,7 @@ Public Class Core
             ZalmeniaBar = Wn.Application.CommandBars("Zalmenia")
             If (ZalmeniaBar Is Nothing) Then
                 AddMenu()
+                ZalmeniaBar = Core.ZalmeniaBar
             End If
             ZalmeniaBar.Visible = True
             RestoreBarPosition()
@@ -274,7 +275,7 @@ Public Class Core
 
     Private Shared Sub SaveBarPosition()
         Try
-            Dim lastPos As String = "msoBarTop,"
+            Dim lastPos As String = ZalmeniaBar.Position.ToString() & ","
             lastPos &= ZalmeniaBar.RowIndex.ToString() & ","
             lastPos &= ZalmeniaBar.Top.ToString() & ","
             lastPos &= ZalmeniaBar.Left.ToString() & ","
@@ -335,7 +336,6 @@ Public Class Core
         ElseIf (appInfo.IsOffice2007 Or appInfo.IsOffice2010 Or appInfo.IsOffice2013 Or appInfo.IsOffice2016) And (appInfo.IsWord Or appInfo.IsExcel) Then
             result = GetResourceText(RibbonXML.WordExcelSave)
         End If
-        result = GetResourceText(RibbonXML.WordExcelSave)
         Return result
     End Function
     Private Shared Function GetProfileNode(ByVal profile As String) As XmlNodeList
@@ -387,7 +387,7 @@ Public Class Core
             Throw New Exception("Authentication data is missing. You need to save the application authentication settings first.")
         End If
         Dim userData As UserInfo = userInformation
-        Dim conrepserver As String = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & _
+        Dim conrepserver As String = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & _
                         "&populate_contacts=1&contacts_xml=contact.xml"
         userData = Nothing
 
@@ -400,7 +400,7 @@ Public Class Core
         xmlstr &= vbTab & vbTab & "<ZalmeniaID></ZalmeniaID>" & vbNewLine
         For i As Integer = 0 To contactFields.Length - 1
             xmlstr &= vbTab & vbTab & "<" & contactFields(i) & ">"
-            xmlstr &= myContact.GetType().InvokeMember(contactFields(i), System.Reflection.BindingFlags.GetProperty, Nothing, myContact, Nothing).ToString()
+            xmlstr &= System.Security.SecurityElement.Escape(myContact.GetType().InvokeMember(contactFields(i), System.Reflection.BindingFlags.GetProperty, Nothing, myContact, Nothing).ToString())
             xmlstr &= "</" & contactFields(i) & ">" & vbNewLine
         Next
         xmlstr &= vbTab & "</contact>" & vbNewLine
@@ -490,7 +490,7 @@ Public Class Core
                     End If
                     System.IO.File.Copy(tempFilename, newFilename, True)
                     servertempfilename = SecondaryTemp(tempFilename, True)
-                    url &= "&replacestr=1&filename=" & servertempfilename
+                    url &= "&replacestr=1&filename=" & Uri.EscapeDataString(servertempfilename)
                     bytes = wc.UploadFile(url, "POST", newFilename)
                     resp = System.Text.Encoding.ASCII.GetString(bytes).Trim()
 
@@ -525,7 +525,7 @@ Public Class Core
                     'the url has to be modified
                     'but if document is from temp and first time
                     If IsFromTemp(tempFilename) Then
-                        url &= "&replacestr=1&filename=" & servertempfilename
+                        url &= "&replacestr=1&filename=" & Uri.EscapeDataString(servertempfilename)
                     End If
 
                     bytes = wc.UploadFile(url, "POST", newFilename)
@@ -643,8 +643,8 @@ Public Class Core
         Dim syncCheckURL As String = ""
         Dim syncURL As String = ""
         Dim userData As UserInfo = userInformation
-        syncCheckURL = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & "&check_first_sync=1"
-        syncURL = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & "&get_appointments=1"
+        syncCheckURL = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & "&check_first_sync=1"
+        syncURL = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & "&get_appointments=1"
         uploadURL = ""
         userData = Nothing
         Return SyncGeneric(syncURL, uploadURL, syncCheckURL, "appointment", "ZalmeniaID", appInfo.OutlookApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar), OperationMode.Appointments)
@@ -652,7 +652,7 @@ Public Class Core
     'Function to try to sync zalmenia events to outlook
     Private Shared Function SyncZalmeniaToOutlook()
         Dim url As String
-        url = "http://" & strUrl & strUrlFromXml & "emode=SCHEDULED_EVENTS&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&olk_profile=1"
+        url = If(sec_soket = "1", "https://", "http://") & strUrl & strUrlFromXml & "emode=SCHEDULED_EVENTS&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&olk_profile=1"
         downloadeventxmlfile = 1
         CFD = 1 'CFD = calling from within module
         Dim plc As New LanteRa.cb
@@ -685,6 +685,8 @@ Public Class Core
                         outlookAppointmentItem.Location = event_1.ChildNodes(3).InnerText
                         outlookAppointmentItem.Start = CDate(event_1.ChildNodes(4).InnerText)
                         outlookAppointmentItem.End = CDate(event_1.ChildNodes(5).InnerText)
+                    Else
+                        Continue For
                     End If
                     outlookAppointmentItem.Save()
                     outlookAppointmentItem = Nothing
@@ -725,9 +727,9 @@ Public Class Core
         Dim syncCheckURL As String = ""
         Dim syncURL As String = ""
         Dim userData As UserInfo = userInformation
-        syncCheckURL = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & "&check_first_sync=2"
-        syncURL = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & "&get_contacts=1"
-        uploadURL = "http://" & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & userData.User & "&cmpcd=" & userData.CompanyID & "&okey=" & userData.Password & _
+        syncCheckURL = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & "&check_first_sync=2"
+        syncURL = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & "&get_contacts=1"
+        uploadURL = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & _
                         "&populate_contacts=1&contacts_xml=contact.xml"
         userData = Nothing
         Return SyncGeneric(syncURL, uploadURL, syncCheckURL, "contact", "ZalmeniaID", appInfo.OutlookApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts), OperationMode.Contacts)
@@ -743,6 +745,7 @@ Public Class Core
             'Local Contacts to Zalmenia logic
             Dim xmlFromProgram As String = ""
             For i As Integer = 1 To outlookClientDataFolder.Items.Count()
+                If Not TypeOf outlookClientDataFolder.Items(i) Is Outlook.ContactItem Then Continue For
                 xmlFromProgram &= vbTab & "<contact>" & vbNewLine
                 Dim zalmeniaID As String = ""
                 Dim outlookcontact As Outlook.ContactItem = outlookClientDataFolder.Items(i)
@@ -764,7 +767,7 @@ Public Class Core
                 For j As Integer = 0 To contactFields.Length - 1
                     xmlFromProgram &= vbTab & vbTab & "<" & contactFields(j) & ">"
                     Try
-                        xmlFromProgram &= outlookcontact.GetType().InvokeMember(contactFields(j), System.Reflection.BindingFlags.GetProperty, Nothing, outlookcontact, Nothing).ToString()
+                        xmlFromProgram &= System.Security.SecurityElement.Escape(outlookcontact.GetType().InvokeMember(contactFields(j), System.Reflection.BindingFlags.GetProperty, Nothing, outlookcontact, Nothing).ToString())
                     Catch ex As Exception
                         'Property does not exists...skip it
                         Addtrace("Contact Sync: Missing Property - " + contactFields(j))

@@ -125,6 +125,7 @@ Partial Public Class InspectorWrapper
                     MsgBox("There are no buttons for this profile", MsgBoxStyle.Information, "Zalmenia")
                 End If
             Catch ex As Exception
+                Addtrace("Error while changing profile - " & ex.Message)
             End Try
         Finally
             aDocument = Nothing
@@ -152,6 +153,7 @@ Partial Public Class InspectorWrapper
             objresstream = objResp.GetResponseStream()
             Dim objsr As New StreamReader(objresstream, System.Text.Encoding.Default)
             strResult = objsr.ReadToEnd()
+            objResp.Close()
 
             If strResult Is Nothing Or strResult = "" Then
                 Return 0
@@ -169,7 +171,7 @@ Partial Public Class InspectorWrapper
 
     Private Shared Function HidePkey(ByVal text As String) As String
         If String.IsNullOrEmpty(text) OrElse String.IsNullOrEmpty(pkey) Then Return text
-        Return text.Replace(pkey, "****")
+        Return text.Replace(pkey, "****").Replace(Uri.EscapeDataString(pkey), "****")
     End Function
 
     Private Shared Function AttachmentTempPath(ByVal fileName As String) As String
@@ -232,7 +234,7 @@ Partial Public Class InspectorWrapper
                 strUrlFromXml = "/zalmenia/outlook/email_in.php?"
             End If
 
-            RstrLink = strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & apmid & "&email=" & theAddress & "&sname=" & theUserName & "&subj=" & msgSubject & "&atmnts=" & theAttachList
+            RstrLink = strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & apmid & "&email=" & theAddress & "&sname=" & Uri.EscapeDataString(theUserName) & "&subj=" & msgSubject & "&atmnts=" & theAttachList
 
         Catch ex As Exception
             MessageBox.Show("Error occurred while building link.", "Zalmenia", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -287,7 +289,7 @@ Partial Public Class InspectorWrapper
 
 
             If Not strUrl Is Nothing And strUrl <> "" Then
-                strLink = strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & apmid & "&email=" & theAddress & "&sname=" & theCurrentUser
+                strLink = strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & apmid & "&email=" & theAddress & "&sname=" & Uri.EscapeDataString(theCurrentUser)
             End If
             Addtrace("strLink :- " & HidePkey(strLink))
 
@@ -352,6 +354,8 @@ Partial Public Class InspectorWrapper
                             strUrl = aUrl
                             If aUrl.StartsWith("http://", StringComparison.Ordinal) Then
                                 strUrl = aUrl.Substring(7, aUrl.Length - 7)
+                            ElseIf aUrl.StartsWith("https://", StringComparison.Ordinal) Then
+                                strUrl = aUrl.Substring(8)
                             End If
                             uname = Decrypt(aDocument.SelectSingleNode("//user").InnerText, EncrKey)
                             pkey = Decrypt(aDocument.SelectSingleNode("//Password").InnerText, EncrKey)
@@ -431,9 +435,8 @@ Partial Public Class InspectorWrapper
 
                 AppRDO.MAPIOBJECT = appInfo.OutlookApp.Session.MAPIOBJECT
                 x = AppRDO.GetItemFromID(OpenedMailItem.EntryID)
-                MsgBox("Closing TempMailItem - sender name : " & x.SenderName)
-
                 If Not x Is Nothing Then
+                    Addtrace("Closing TempMailItem - sender name : " & x.SenderName)
                     'Delete the COPY
                     x.Delete()
                 End If
@@ -497,6 +500,7 @@ Partial Public Class InspectorWrapper
         Dim aUrl As String
         Dim ifFldrErr As Boolean = False
         Dim ifUpldFiles As Boolean = False
+        Dim ifAttErr As Boolean = False
         Dim atCountTitle As String = ""
         Dim browserForm As cb = Nothing
         Dim mailId As String = ""
@@ -553,8 +557,8 @@ Partial Public Class InspectorWrapper
                 RstrLink = ""
 
                 If Not strUrl Is Nothing AndAlso Not strUrl = "" Then
-                    Dim aUrl1 As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & theSepFields(0) & "&cntFlag=" & atCountTitle & "&emailid=" & theEmailID
-                    RstrLink = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & theSepFields(0) & "&cntFlag=" & atCountTitle & "&emailid=" & theEmailID
+                    Dim aUrl1 As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & theSepFields(0) & "&cntFlag=" & atCountTitle & "&emailid=" & theEmailID
+                    RstrLink = If(theSoket = "1", "https://", "http://") & aUrl1
                     If Not RstrLink = "" And Not RstrLink Is Nothing Then
 
                         msgId = RstrLink
@@ -563,9 +567,6 @@ Partial Public Class InspectorWrapper
                         browserForm.Show()
                         browserForm.Visible = False
                         browserForm.NavigateBrowser()
-                        System.Diagnostics.Process.Start("http://" & aUrl1)
-
-                        ShellExecute(0, "open", aUrl1 & "&mailId=" & mailId & "&cntFlag=" & atCountTitle, Nothing, Nothing, 1)
                     End If
                 Else
                     MsgBox("Please specify the URL in option dialog.", MsgBoxStyle.Information, "Zalmenia")
@@ -646,6 +647,7 @@ Partial Public Class InspectorWrapper
 
                         Catch ex As Exception
                             chkattach = True
+                            ifAttErr = True
                             Addtrace("IW200 - Error occured while saving attachment: " & Attachment.FileName & " - Path: " & saveFileName & "  " & ex.Message)
                         End Try
 attSkip:
@@ -712,7 +714,7 @@ attSkip:
 
                             Dim cdr = tmpFldr & "\Zalmenia\"
 
-                            strOLMsg = cdr & CurrentInsp.CurrentItem.Subject.Replace(" ", "_").Replace("%", "_").Replace("#", "_").Replace("#", "_").Replace("$", "_").Replace("&", "_").Replace("*", "_").Replace("!", "_").Replace(":", "_").Replace("/", "_").Replace("\", "_").Replace("|", "_").Replace("@", "_").Replace("<", "_").Replace(">", "_").Replace("+", "_").Replace("-", "_").Replace("'", "_").Replace("(", "_").Replace(")", "_").Replace("{", "_").Replace("}", "_").Replace("[", "_").Replace("]", "_") & ".msg"
+                            strOLMsg = cdr & CurrentInsp.CurrentItem.Subject.Replace(" ", "_").Replace("%", "_").Replace("#", "_").Replace("#", "_").Replace("$", "_").Replace("&", "_").Replace("*", "_").Replace("!", "_").Replace(":", "_").Replace("/", "_").Replace("\", "_").Replace("|", "_").Replace("@", "_").Replace("<", "_").Replace(">", "_").Replace("+", "_").Replace("-", "_").Replace("'", "_").Replace("(", "_").Replace(")", "_").Replace("{", "_").Replace("}", "_").Replace("[", "_").Replace("]", "_").Replace("?", "_").Replace("""", "_") & ".msg"
 
                             CurrentInsp.CurrentItem.SaveAs(strOLMsg, Outlook.OlSaveAsType.olMSGUnicode)
 
@@ -725,6 +727,8 @@ attSkip:
                             webMsg.Headers.Add("Content-Type", "binary/octet-stream")
                             Dim nonimg As Byte() = webMsg.UploadFile(aUrl, "POST", strOLMsg)
                             getFolderExists = System.Text.Encoding.UTF8.GetString(nonimg, 0, nonimg.Length).Trim()
+                            webMsg.Dispose()
+                            File.Delete(strOLMsg)
 
                         Catch ex As Exception
                             MsgBox("ex :" & ex.Message)
@@ -830,7 +834,7 @@ attSkip:
                                 Email_name = appInfo.OutlookApp.ActiveInspector.CurrentItem.SenderName
 
                                 If Not Email_name = "" Then
-                                    atUrl &= "&email_fname=" & Email_name
+                                    atUrl &= "&email_fname=" & Uri.EscapeDataString(Email_name)
                                 End If
 
                                 If Not mailRecipStr1 = "" Then
@@ -912,9 +916,9 @@ attSkip:
                                     If CP.Contains("JOBID") OrElse CP.Contains("RECID") Then
                                         tokenVars = CP.Split(CChar(":"))
                                         If tokenVars(0).Trim = "JOBID" Then
-                                            atUrl = atUrl & "&JBCID=" & tokenVars(1).Trim
+                                            atUrl = atUrl & "&JBCID=" & Uri.EscapeDataString(tokenVars(1).Trim)
                                         ElseIf tokenVars(0).Trim = "RECID" Then
-                                            atUrl = atUrl & "&RECID=" & tokenVars(1).Trim
+                                            atUrl = atUrl & "&RECID=" & Uri.EscapeDataString(tokenVars(1).Trim)
                                         End If
 
                                     End If
@@ -965,7 +969,7 @@ attSkip4:
             If ifFldrErr = True Then
                 logMessage = logMessage & "Error occured while checking for folder in server." & vbNewLine
             End If
-            If chkattach = True Then
+            If chkattach = True OrElse ifAttErr Then
                 logMessage = logMessage & "Error occured while getting attachments" & vbNewLine
             End If
             If ifUpldFiles = True Then
@@ -1154,16 +1158,16 @@ attSkip4:
             End If
             If Not strUrl Is Nothing AndAlso Not strUrl = "" Then
                 If theSoket = "1" Then
-                    RstrLink = "https://" & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & Ctlid & "&email=" & theAddress & "&sname=" & theSenderName & "&subj=" & theSubject
+                    RstrLink = "https://" & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & Ctlid & "&email=" & theAddress & "&sname=" & Uri.EscapeDataString(theSenderName) & "&subj=" & theSubject
                 Else
-                    RstrLink = "http://" & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & Ctlid & "&email=" & theAddress & "&sname=" & theSenderName & "&subj=" & theSubject
+                    RstrLink = "http://" & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & Ctlid & "&email=" & theAddress & "&sname=" & Uri.EscapeDataString(theSenderName) & "&subj=" & theSubject
                 End If
 
 
             End If
 
         Catch ex As Exception
-            MessageBox.Show("Exception occurred while creating link for Zalmenia. " & 48)
+            MsgBox("Exception occurred while creating link for Zalmenia. ", MsgBoxStyle.Exclamation)
             Addtrace("Exception occurred in CreateLinkWithAtts - " & ex.Message)
             Addtrace("CREATED LINK : " & HidePkey(RstrLink))
         Finally

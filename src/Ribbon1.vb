@@ -113,6 +113,7 @@ Public Class Ribbon1
         End If
         Dim chkerr As Boolean = False
         Dim chkerrU As Boolean = False
+        Dim chkerrA As Boolean = False
         Dim stringMailID As String = ""
         Dim tmpMailTyp As String = ""
         Dim tmpEnId As String = ""
@@ -156,13 +157,11 @@ Public Class Ribbon1
             If tmpMailTyp = "2" Then
                 If strUrl IsNot Nothing OrElse strUrl <> "" Then
                     popframe = New cb
-                    Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & tmpEnId
-                    popframe.RedirectToUrl = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & tmpEnId
+                    Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & tmpEnId
+                    popframe.RedirectToUrl = If(mdlZalmenia.theSoket = "1", "https://", "http://") & sml
                     popframe.Show()
                     popframe.Visible = False
                     popframe.NavigateBrowser()
-                    Diagnostics.Process.Start("http://" & sml)
-                    ShellExecute(0, "open", sml & "&mailId=" & stringMailID & "&cntFlag=" & tmpMailTyp, Nothing, Nothing, 1)
                 Else
                     MessageBox.Show("Please specify the URL in option dialog.", "Zalmenia")
                     Exit Sub
@@ -229,6 +228,7 @@ Public Class Ribbon1
                         tmpatt.SaveAsFile(stringFN)
                     Catch ex As Exception
                         chkattach = True
+                        chkerrA = True
                         Addtrace("Error occured while saving attachment: " & tmpatt.FileName & ex.Message)
                         GoTo GotoNextAtt
                     End Try
@@ -359,7 +359,7 @@ GotoNextAtt:
                 Dim popupStr As String = ""
                 If mail1.MessageClass.Contains("IPM.Note") Then
 
-                    popupStr = CreateLink(part(0))
+                    popupStr = CreateLink(part(0), mail1)
 
 
                     If popupStr <> "" And popupStr IsNot Nothing Then
@@ -379,7 +379,7 @@ GotoNextAtt:
                                         System.IO.File.Delete(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php")
                                     End If
                                     System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", "<?php " & vbCrLf)
-                                    Dim tmpToEmList As String = GetRecipientsFromMail(CurrentExplorer.Selection.Item(1))
+                                    Dim tmpToEmList As String = GetRecipientsFromMail(mail1)
 
                                     If tmpToEmList <> "" Then
                                         System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", tmpToEmList)
@@ -389,7 +389,7 @@ GotoNextAtt:
 
                                     If tmpsmName <> "" Then
 
-                                        popupStr = popupStr & "&email_fname=" & tmpsmName
+                                        popupStr = popupStr & "&email_fname=" & Uri.EscapeDataString(tmpsmName)
 
                                     End If
                                     If tmpRcpt <> "" Then
@@ -460,9 +460,9 @@ GotoNextAtt:
                                         Dim tmpned As String() = tmpArr.Split(":")
 
                                         If tmpned(0).Trim = "JOBID" Then
-                                            popupStr = popupStr & "&JBCID=" & tmpned(1).Trim
+                                            popupStr = popupStr & "&JBCID=" & Uri.EscapeDataString(tmpned(1).Trim)
                                         ElseIf tmpned(0).Trim = "RECID" Then
-                                            popupStr = popupStr & "&RECID=" & tmpned(1).Trim
+                                            popupStr = popupStr & "&RECID=" & Uri.EscapeDataString(tmpned(1).Trim)
                                         End If
                                     End If
                                 Next
@@ -504,7 +504,7 @@ GotoNextAtt:
             If chkerr Then
                 report += "Error occured while checking for folder in server." & vbCrLf
             End If
-            If chkattach Then
+            If chkattach OrElse chkerrA Then
                 report += "Error occured while getting attachments" & vbCrLf
             End If
             If chkerrU Then
@@ -977,7 +977,7 @@ GotoNextAtt:
     End Function
 
 
-    Private Function CreateLink(ByVal Ctlid As String) As String
+    Private Function CreateLink(ByVal Ctlid As String, ByVal tmpMailItem As Outlook.MailItem) As String
         Dim urltosend As String = ""
         Dim attchmnts As String = ""
         Dim emode As String = "IN"
@@ -987,12 +987,10 @@ GotoNextAtt:
         Try
 
             Dim msg1 = CreateObject("Redemption.SafeMailItem")
-            Dim tmpMailItem As Outlook.MailItem = Nothing
-            tmpMailItem = CurrentExplorer.Selection.Item(1)
             msg1.Item = tmpMailItem
             Dim myintID As Integer = 6619166
             tmpEmail = msg1.Fields(myintID)
-            With CurrentExplorer.Selection.Item(1)
+            With tmpMailItem
                 tmpSUBJ = .Subject
                 tmpSName = .SenderName
             End With
@@ -1026,7 +1024,7 @@ GotoNextAtt:
                 tmpSUBJ = tmpSUBJ.Replace("""", "$qt$")
             End If
             If chkattach = False Then
-                For Each atmt As Outlook.Attachment In CurrentExplorer.Selection.Item(1).Attachments
+                For Each atmt As Outlook.Attachment In tmpMailItem.Attachments
                     If attchmnts = "" Then
                         attchmnts = atmt.FileName.Replace(" ", "_").Replace("'", "$$$")
                     Else
@@ -1035,7 +1033,7 @@ GotoNextAtt:
                 Next
             End If
             If strUrl IsNot Nothing OrElse strUrl <> "" Then
-                urltosend = "http://" & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&apmid=" & Ctlid & "&email=" & tmpEmail & "&sname=" & tmpSName & "&subj=" & tmpSUBJ & "&atmnts=" & attchmnts
+                urltosend = If(mdlZalmenia.theSoket = "1", "https://", "http://") & strUrl & strUrlFromXml & "emode=" & emode & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & Ctlid & "&email=" & tmpEmail & "&sname=" & Uri.EscapeDataString(tmpSName) & "&subj=" & tmpSUBJ & "&atmnts=" & attchmnts
             End If
             If PHeight <> "" Then
                 urltosend = urltosend & "&PHeight=" & PHeight
@@ -1087,8 +1085,10 @@ GotoNextAtt:
                         MsgBox(strLoad)
                         mdlZalmenia.strUrl = strLoad
 
-                        If strLoad.Substring(0, 7) = "http://" Then
+                        If strLoad.StartsWith("http://") Then
                             mdlZalmenia.strUrl = strLoad.Substring(7, strLoad.Length - 7)
+                        ElseIf strLoad.StartsWith("https://") Then
+                            mdlZalmenia.strUrl = strLoad.Substring(8)
                         End If
 
                         mdlZalmenia.uname = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//user").InnerText, EncrKey)
@@ -1143,7 +1143,7 @@ GotoNextAtt:
 
 
             strUrlFromXml = "/" & conXml.SelectSingleNode("//url").InnerText
-            If strUrlFromXml Is Nothing OrElse strUrlFromXml = "" Then strUrlFromXml = "/zalmenia/outlook/email_in.php?"
+            If strUrlFromXml = "/" Then strUrlFromXml = "/zalmenia/outlook/email_in.php?"
 
             Return True
         Catch ex As Exception

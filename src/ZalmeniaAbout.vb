@@ -81,35 +81,40 @@ Public Class ZalmeniaAbout
     Private Sub Version_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Version.Click
         Dim webClient As New WebClient
         Dim verString As String
-        Dim ver As Double 'Supposed to be build version
-        Dim checkVer As Double 'Supposed to be New build
+        Dim ver As Version 'Supposed to be build version
+        Dim checkVer As Version 'Supposed to be New build
         Dim currVer As String = My.Application.Info.Version.ToString 'Current version
         Dim verUrl As String = "http://downloads.vendor.example/support/downloads/version2010.txt"
         If File.Exists(tmpFldr & "\Zalmenia\version2010.txt") Then
             File.Delete(tmpFldr & "\Zalmenia\version2010.txt")
         End If
-        webClient.DownloadFile(verUrl, tmpFldr & "\Zalmenia\version2010.txt")
-        verString = File.ReadAllText(tmpFldr & "\Zalmenia\version2010.txt") 'Get the build from the website
+        Try
+            webClient.DownloadFile(verUrl, tmpFldr & "\Zalmenia\version2010.txt")
+            verString = File.ReadAllText(tmpFldr & "\Zalmenia\version2010.txt") 'Get the build from the website
 
-        checkVer = System.Convert.ToDouble(verString.Substring(0, 3)) 'Returns 2.4 for verString = 2.4.0.0
-        ver = System.Convert.ToDouble(currVer.Substring(0, 3)) 'Returns 2.4 for currVer = 2.4.0.0
-        If checkVer > ver Then
-            Dim dr As DialogResult = MessageBox.Show("There is an update available for the add-in." & vbCrLf _
-                                    & "Do you want to install it?", _
-                                    "Zalmenia", _
-                                    MessageBoxButtons.YesNo, _
-                                    MessageBoxIcon.Question)
-            If dr = Windows.Forms.DialogResult.Yes Then
-                Dim installerUrl As String = "http://downloads.vendor.example/support/downloads/ZalmeniaTest2010.msi"
-                webClient.DownloadFile(installerUrl, tmpFldr & "\Zalmenia\ZalmeniaSetup.msi")
-                Process.Start(tmpFldr & "\Zalmenia\ZalmeniaSetup.msi")
+            checkVer = New Version(verString.Trim()) 'Returns 2.4.0.0 for verString = 2.4.0.0
+            ver = New Version(currVer) 'Returns 2.4.0.0 for currVer = 2.4.0.0
+            If checkVer > ver Then
+                Dim dr As DialogResult = MessageBox.Show("There is an update available for the add-in." & vbCrLf _
+                                        & "Do you want to install it?", _
+                                        "Zalmenia", _
+                                        MessageBoxButtons.YesNo, _
+                                        MessageBoxIcon.Question)
+                If dr = Windows.Forms.DialogResult.Yes Then
+                    Dim installerUrl As String = "http://downloads.vendor.example/support/downloads/ZalmeniaTest2010.msi"
+                    webClient.DownloadFile(installerUrl, tmpFldr & "\Zalmenia\ZalmeniaSetup.msi")
+                    Process.Start(tmpFldr & "\Zalmenia\ZalmeniaSetup.msi")
+                End If
+            Else
+                MessageBox.Show("Your add-in is upto date", _
+                                "Zalmenia", _
+                                MessageBoxButtons.OK, _
+                                MessageBoxIcon.Information)
             End If
-        Else
-            MessageBox.Show("Your add-in is upto date", _
-                            "Zalmenia", _
-                            MessageBoxButtons.OK, _
-                            MessageBoxIcon.Information)
-        End If
+        Catch ex As Exception
+            MessageBox.Show("Couldn't check for updates." & vbCrLf & ex.Message, "Zalmenia", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Addtrace("Error while checking for updates - " & ex.Message)
+        End Try
 
         If File.Exists(tmpFldr & "\Zalmenia\version2010.txt") Then
             File.Delete(tmpFldr & "\Zalmenia\version2010.txt")

@@ -69,11 +69,11 @@ Public Class frmOptions
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
 
         Dim doc As New XmlDocument
-        If CheckUser() Then
+        If sender Is DownloadProfilesBtn OrElse CheckUser() Then
             Dim FrameWidth As Integer
             Dim PopupHeight As Integer
             Dim PopupWidth As Integer
-            If frameWidthCombo.SelectedItem <> "" OrElse popupHeightCombo.SelectedItem <> "" OrElse popupWidthCombo.SelectedItem <> "" Then
+            If frameWidthCombo.SelectedItem <> "" AndAlso popupHeightCombo.SelectedItem <> "" AndAlso popupWidthCombo.SelectedItem <> "" Then
                 FrameWidth = frameWidthCombo.SelectedItem
                 PopupHeight = popupHeightCombo.SelectedItem
                 PopupWidth = popupWidthCombo.SelectedItem
@@ -148,8 +148,10 @@ Public Class frmOptions
                 PHeight = popupHeightCombo.SelectedItem
                 PWidth = popupWidthCombo.SelectedItem
 
-                DialogResult = Windows.Forms.DialogResult.OK
-                Close()
+                If sender Is OK_Button Then
+                    DialogResult = Windows.Forms.DialogResult.OK
+                    Close()
+                End If
 
             Catch ex As Exception
                 Addtrace("Exception while saving user credentials in XML File(OK BUTTON) - " & ex.Message)
@@ -187,7 +189,7 @@ Public Class frmOptions
                         MessageBox.Show("Please provide valid login credentials in Options")
                         Exit Sub
                     Else
-                        ConfigDownloadURL = "http://" & strUrl & strUrlFromXml & "emode=XML" & "&cmpcd=" & cmpcd & "&uname=" & uname & "&pkey=" & pkey & "&olk_profile=1"
+                        ConfigDownloadURL = If(sec_soket = "1", "https://", "http://") & strUrl & strUrlFromXml & "emode=XML" & "&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&olk_profile=1"
                     End If
                     DownloadXmlFile = 1
 
@@ -268,7 +270,7 @@ Public Class frmOptions
             ComboBox1.Items.Clear()
             PopulateProfiles()
             populate = 0
-            If ComboBox1.Items.Count > 1 Then
+            If ComboBox1.Items.Count > 0 Then
                 ComboBox1.SelectedIndex = 0
             End If
         End If
@@ -282,17 +284,21 @@ Public Class frmOptions
         If strURL.Length > 7 Then
             If strURL.Substring(0, 7) = "http://" Then
                 strURL = (Me.txtZalmeniaURL.Text).Substring(7, strURL.Length - 7) 'to remove 'http://'
+            ElseIf strURL.StartsWith("https://") Then
+                strURL = strURL.Substring(8) 'to remove 'https://'
             End If
         End If
 
         Try
-            strURL1 = "http://" & strURL & "/zalmenia/outlook/file_upload.php?accountCheck=1&userAccount=1" & "&user=" & Me.txtUserName.Text & "&okey=" & Me.txtPassword.Text & "&cmpcd=" & Me.txtCompanyID.Text
+            strURL1 = If(sec_soket = "1", "https://", "http://") & strURL & "/zalmenia/outlook/file_upload.php?accountCheck=1&userAccount=1" & "&user=" & Uri.EscapeDataString(Me.txtUserName.Text) & "&okey=" & Uri.EscapeDataString(Me.txtPassword.Text) & "&cmpcd=" & Uri.EscapeDataString(Me.txtCompanyID.Text)
             wc.Headers.Add("Content-Type", "text/html")
             result = wc.DownloadString(strURL1)
         Catch ex As Exception
             Addtrace("Output from CheckUser: " & result)
             Addtrace("Error in ChkUsr: " & ex.Message & ex.StackTrace)
             Return False
+        Finally
+            wc.Dispose()
         End Try
         If result = "1" Then
             Return True

@@ -164,8 +164,10 @@ Module mdlZalmenia
 
                 ' Changes for adding / removing the hard coded protocol in addin xml file.
 
-                If tmpStr.Substring(0, 7) = "http://" Then
+                If tmpStr.StartsWith("http://") Then
                     strUrl = tmpStr.Substring(7, tmpStr.Length - 7)
+                ElseIf tmpStr.StartsWith("https://") Then
+                    strUrl = tmpStr.Substring(8)
                 End If
 
 

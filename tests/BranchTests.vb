@@ -18,7 +18,7 @@ Public Class BranchTests
                 Assert.Contains("&cntFlag=0&JBCID=77&RECID=88", link)
                 Assert.DoesNotContain("frameWidth", link)
                 o.Act(m2, "13:2")
-                Assert.Equal("127.0.0.1:" & Port & "/zalmenia/outlook/email_in.php?emode=IN&cmpcd=100&uname=demo&pkey=secret&apmid=13&cntFlag=2&emailid=ann@client.example", PopupLink())
+                Assert.Equal("http://127.0.0.1:" & Port & "/zalmenia/outlook/email_in.php?emode=IN&cmpcd=100&uname=demo&pkey=secret&apmid=13&cntFlag=2&emailid=ann@client.example", PopupLink())
                 Assert.Empty(Uploaded(m2))
                 Assert.DoesNotContain(m2.EntryID, ServerLog())
             End Sub)
@@ -36,6 +36,23 @@ Public Class BranchTests
                 Assert.Empty(Said)
                 Assert.Equal(before + 1, ServerLog().Split(vbLf).Length)
                 Assert.Contains("&mailId=" & m.EntryID & "&cntFlag=1&frameWidth=40&JBCID=77", PopupLink())
+            End Sub)
+    End Sub
+
+    <Fact> Public Sub ActionButton_ReadMailWindowWhileOtherMailSelected_SendsOpenedMail_HttpsUrlInSettings()
+        Run(Sub()
+                Config() : Account("https://127.0.0.1:" & Port)
+                Dim o As New Olk()
+                Dim m As Outlook.MailItem = o.Mail(), other As Outlook.MailItem = o.Mail()
+                other.Subject = "Other" : other.SenderName = "Bo Ek" : other.Save()
+                o.Start()
+                o.Expl.AddToSelection(other)
+                m.Display()
+                o.Ribbon.ActionButtonClick(New Ctl("11:1", m.GetInspector))
+                Assert.Empty(Said)
+                Assert.Contains("$subject='Offer 7'", Uploaded(m)("mail_details.php"))
+                Assert.StartsWith("http://127.0.0.1:" & Port & "/", PopupLink())
+                Assert.Contains("&sname=Ann%20Lee&subj=Offer 7&", PopupLink())
             End Sub)
     End Sub
 
@@ -99,19 +116,25 @@ Public Class BranchTests
             End Sub)
     End Sub
 
-    <Fact> Public Sub About_NoLogToSend_AddinUpToDate()
+    <Fact> Public Sub About_NoLogToSend_UpToDateOrNewerBuildOffered_UpdateServerUnreachable()
         Run(Sub()
                 Dim o As Olk = New Olk().Start()
                 File.WriteAllText(Data & "/downloads/version2010.txt", "0.1.0.0")
+                Dim v As Version = GetType(LanteRa.Ribbon1).Assembly.GetName().Version
                 OnForm = Function(f)
                              File.Delete(Home & "/ZalmeniaTrace.txt")
                              Find(Of Button)(f, "Send_log").PerformClick()
+                             Find(Of Button)(f, "Version").PerformClick()
+                             File.WriteAllText(Data & "/downloads/version2010.txt", New Version(v.Major, v.Minor, v.Build + 1, 0).ToString())
+                             Find(Of Button)(f, "Version").PerformClick()
+                             File.Delete(Data & "/downloads/version2010.txt")
                              Find(Of Button)(f, "Version").PerformClick()
                              f.Close()
                              Return True
                          End Function
                 o.Ribbon.OnAboutBtn(New Ctl("", o.Expl, "About"))
-                Assert.Equal({"Sorry, No log exists.", "Your add-in is upto date"}, Said.Skip(1))
+                Assert.Equal({"Sorry, No log exists.", "Your add-in is upto date", "There is an update available for the add-in." & vbCrLf & "Do you want to install it?"}, Said.Skip(1).Take(3))
+                Assert.StartsWith("Couldn't check for updates.", Said.Last())
                 Assert.Equal(0, o.App.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Items.Count)
             End Sub)
     End Sub

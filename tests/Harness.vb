@@ -118,7 +118,7 @@ Public Module H
         Data = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "zalmenia-server")
         Directory.CreateDirectory(Data & "/profiles")
         Directory.CreateDirectory(Data & "/downloads")
-        File.WriteAllText(Data & "/accounts.xml", "<accounts><account user=""demo"" password=""secret"" company=""100""/></accounts>")
+        File.WriteAllText(Data & "/accounts.xml", "<accounts><account user=""demo"" password=""secret"" company=""100""/><account user=""ann"" password=""p&amp;ss"" company=""100""/></accounts>")
         File.WriteAllText(Data & "/profiles/100.xml", Profiles)
         Dim srv As New Thread(Sub() ZalmeniaServer.Main({CStr(Port), Data})) With {.IsBackground = True}
         srv.Start()

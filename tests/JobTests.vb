@@ -39,7 +39,7 @@ Public Class JobTests
                 Assert.Contains("$email_rcpts='" & Environment.UserName & "@localhost'", det)
                 Dim link As String = PopupLink()
                 Assert.StartsWith("http://127.0.0.1:" & Port & "/zalmenia/outlook/email_in.php?emode=IN&cmpcd=100&uname=demo&pkey=secret&apmid=11&", link)
-                For Each part As String In {"&mailId=" & m.EntryID, "&cntFlag=1", "&PHeight=700", "&PWidth=900", "&frameWidth=40", "&JBCID=77", "&RECID=88", "&email=ann@client.example", "&email_fname=Ann Lee"}
+                For Each part As String In {"&mailId=" & m.EntryID, "&cntFlag=1", "&PHeight=700", "&PWidth=900", "&frameWidth=40", "&JBCID=77", "&RECID=88", "&email=ann@client.example", "&email_fname=Ann%20Lee"}
                     Assert.Contains(part, link)
                 Next
             End Sub)
@@ -117,13 +117,21 @@ Public Class JobTests
                 LanteRa.mdlZalmenia.uname = "" : LanteRa.mdlZalmenia.strUrl = ""
                 LanteRa.mdlZalmenia.GetCreds()
                 Assert.Equal("demo|secret|100|127.0.0.1:" & Port, String.Join("|", LanteRa.mdlZalmenia.uname, LanteRa.mdlZalmenia.pkey, LanteRa.mdlZalmenia.cmpcd, LanteRa.mdlZalmenia.strUrl))
+                Dim checks As Integer = ServerLog().Split({"accountCheck"}, StringSplitOptions.None).Length, open As DialogResult
                 OnForm = Function(f)
                              Find(Of Button)(f, "DownloadProfilesBtn").PerformClick()
+                             open = f.DialogResult
+                             Find(Of TextBox)(f, "txtUserName").Text = "ann"
+                             Find(Of TextBox)(f, "txtPassword").Text = "p&ss"
+                             Find(Of Button)(f, "OK_Button").PerformClick()
                              Return True
                          End Function
                 o.Ribbon.OnSettingsBtn(New Ctl("", o.Expl, "Settings"))
                 Assert.Equal(Profiles, File.ReadAllText(Home & "/zalmenia_config.xml"))
+                Assert.Equal(DialogResult.None, open)
+                Assert.Equal(checks + 2, ServerLog().Split({"accountCheck"}, StringSplitOptions.None).Length)
                 Assert.Equal({"Outlook Profiles downloaded successfully."}, Said)
+                Assert.Equal("p&ss", LanteRa.mdlZalmenia.Decrypt(Setting("Password"), LanteRa.mdlZalmenia.EncrKey))
             End Sub)
     End Sub
 
@@ -153,6 +161,7 @@ Public Class JobTests
                 Config() : Account()
                 Dim o As New Olk("12.0.0.0")
                 Dim m As Outlook.MailItem = o.Mail(atts:={"quote.pdf"})
+                m.Subject = "Offer 7?"
                 o.Start()
                 m.Display()
                 Dim insp As Outlook.Inspector = m.GetInspector
@@ -164,12 +173,14 @@ Public Class JobTests
                 Assert.Equal("data of quote.pdf", up("quote.pdf"))
                 Assert.Contains("$atmnts='quote.pdf'", up("atmt_details.php"))
                 Assert.Contains("<p>Hello Bob</p>", up("message.html"))
-                Assert.Contains("Subject: Offer 7", up("Offer_7.msg"))
+                Assert.Contains("Subject: Offer 7?", up("Offer_7_.msg"))
                 Assert.Contains("$email_to='bob@corp.example'", up("mail_details.php"))
                 Dim link As String = PopupLink()
-                For Each part As String In {"&apmid=11&", "&mailId=" & m.EntryID, "&cntFlag=1", "&frameWidth=40", "&PHeight=700", "&PWidth=900", "&JBCID=77", "&RECID=88"}
+                For Each part As String In {"&apmid=11&", "&mailId=" & m.EntryID, "&cntFlag=1", "&frameWidth=40", "&PHeight=700", "&PWidth=900", "&JBCID=77", "&RECID=88", "&email_fname=Ann%20Lee"}
                     Assert.Contains(part, link)
                 Next
+                CType(bar.Controls("Open Record"), CommandBarButton).Execute()
+                Assert.Equal("http://127.0.0.1:" & Port & "/zalmenia/outlook/email_in.php?emode=IN&cmpcd=100&uname=demo&pkey=secret&apmid=13&cntFlag=2&emailid=ann@client.example", PopupLink())
                 CType(insp, Outlook._Inspector).Close(Outlook.OlInspectorClose.olDiscard)
                 Assert.Null(insp.CommandBars("Zalmenia Inc."))
             End Sub)
