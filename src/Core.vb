@@ -655,7 +655,7 @@ Public Class Core
         url = If(sec_soket = "1", "https://", "http://") & strUrl & strUrlFromXml & "emode=SCHEDULED_EVENTS&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&olk_profile=1"
         downloadeventxmlfile = 1
         CFD = 1 'CFD = calling from within module
-        Dim plc As New LanteRa.cb
+        Dim plc As New LanteRa.frmBrowser
         plc.NavToXmlPage(url)
 
         Dim outlookApplication As Outlook.Application

@@ -502,7 +502,7 @@ Partial Public Class InspectorWrapper
         Dim ifUpldFiles As Boolean = False
         Dim ifAttErr As Boolean = False
         Dim atCountTitle As String = ""
-        Dim browserForm As cb = Nothing
+        Dim browserForm As frmBrowser = Nothing
         Dim mailId As String = ""
 
         Dim theEmailID As String = ""
@@ -562,7 +562,7 @@ Partial Public Class InspectorWrapper
                     If Not RstrLink = "" And Not RstrLink Is Nothing Then
 
                         msgId = RstrLink
-                        browserForm = New cb
+                        browserForm = New frmBrowser
                         browserForm.RedirectToUrl = RstrLink
                         browserForm.Show()
                         browserForm.Visible = False
@@ -932,7 +932,7 @@ attSkip:
                         End Try
 
 attSkip4:
-                        browserForm = New cb
+                        browserForm = New frmBrowser
                         browserForm.RedirectToUrl = atUrl
                         browserForm.Show()
                         browserForm.Visible = False

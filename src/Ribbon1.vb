@@ -118,7 +118,7 @@ Public Class Ribbon1
         Dim tmpMailTyp As String = ""
         Dim tmpEnId As String = ""
         Dim tmpHTMLB As String
-        Dim popframe As cb
+        Dim popframe As frmBrowser
         Dim mail1 As Microsoft.Office.Interop.Outlook.MailItem
         If control.Context.ToString = "Microsoft.Office.Interop.Outlook.ExplorerClass" Then
             Dim myExplorer1 As Microsoft.Office.Interop.Outlook.Explorer
@@ -156,7 +156,7 @@ Public Class Ribbon1
             End If
             If tmpMailTyp = "2" Then
                 If strUrl IsNot Nothing OrElse strUrl <> "" Then
-                    popframe = New cb
+                    popframe = New frmBrowser
                     Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & tmpEnId
                     popframe.RedirectToUrl = If(mdlZalmenia.theSoket = "1", "https://", "http://") & sml
                     popframe.Show()
@@ -473,7 +473,7 @@ GotoNextAtt:
                             Addtrace("Error while accessing headers - " & ex.Message)
                         End Try
 
-                        popframe = New cb
+                        popframe = New frmBrowser
                         popframe.RedirectToUrl = popupStr
                         popframe.Show()
                         popframe.Visible = False

@@ -193,7 +193,7 @@ Public Class frmOptions
                     End If
                     DownloadXmlFile = 1
 
-                    Dim frm As cb = New cb()
+                    Dim frm As frmBrowser = New frmBrowser()
                     frm.NavToXmlPage(ConfigDownloadURL)
                     frm.track(Me)
                     frm.Show()

@@ -31,7 +31,7 @@ Public Class BranchTests
                 Dim m As Outlook.MailItem = o.Mail(atts:={"quote.pdf"})
                 o.Start().Act(m, "11:1")
                 Dim before As Integer = ServerLog().Split(vbLf).Length
-                Application.OpenForms.OfType(Of LanteRa.cb)().Single().Dispose()
+                Application.OpenForms.OfType(Of LanteRa.frmBrowser)().Single().Dispose()
                 o.Act(m, "11:1")
                 Assert.Empty(Said)
                 Assert.Equal(before + 1, ServerLog().Split(vbLf).Length)

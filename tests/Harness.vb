@@ -237,7 +237,7 @@ Public Module H
 
     ' The link of the page frame the add-in left open.
     Public Function PopupLink() As String
-        Dim f As LanteRa.cb = Application.OpenForms.OfType(Of LanteRa.cb)().LastOrDefault()
+        Dim f As LanteRa.frmBrowser = Application.OpenForms.OfType(Of LanteRa.frmBrowser)().LastOrDefault()
         Return If(f Is Nothing, Nothing, f.RedirectToUrl)
     End Function
 

@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class cb
+Partial Class frmBrowser
     Inherits System.Windows.Forms.Form
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -25,11 +25,11 @@ Partial Class cb
         Me.WebBrowser1.Name = "WebBrowser1"
         Me.WebBrowser1.ScriptErrorsSuppressed = True
         '
-        'cb
+        'frmBrowser
         '
         Me.ClientSize = New System.Drawing.Size(800, 800)
         Me.Controls.Add(Me.WebBrowser1)
-        Me.Name = "cb"
+        Me.Name = "frmBrowser"
         Me.ShowInTaskbar = False
         Me.Text = "Zalmenia"
         Me.ResumeLayout(False)

@@ -1,4 +1,4 @@
-Public Class cb
+Public Class frmBrowser
     Public RedirectToUrl As String
 
     Public Sub NavigateBrowser()
