@@ -22,23 +22,23 @@ Partial Public Class InspectorWrapper
     Private WithEvents CurrentInsp As Outlook.Inspector
     Private WithEvents CurrentMail As Outlook.MailItem
     Private _intID As Integer
-    Private tempComandBar As Microsoft.Office.Core.CommandBar
-    Private strZalmeNia As String = "Zalmenia Inc."
+    Private toolbar As Microsoft.Office.Core.CommandBar
+    Private toolbarName As String = "Zalmenia Inc."
 
     Private myActionsButtonsRead() As CommandBarButton
 
     Private Shared ZalmeniaButtonNavigator As System.Xml.XmlNodeList
-    Private Shared ProfileButtonNavigator1 As System.Xml.XmlNodeList
+    Private Shared ProfileButtonNavigator As System.Xml.XmlNodeList
     Private WithEvents OpenedMailItem As Outlook.MailItem
     Private strLink As String
     Private RstrLink As String
 
     Private WithEvents OptionDropDown As CommandBarPopup
     Private WithEvents zalmeniaCBControl As CommandBarControl
-    Private customizeBtn1 As CommandBarButton
-    Private Shwabtbtn As CommandBarButton
-    Private myActionsButtons1() As CommandBarButton
-    Private profileButtons1() As CommandBarButton
+    Private optionsButton As CommandBarButton
+    Private aboutButton As CommandBarButton
+    Private actionButtons() As CommandBarButton
+    Private profileButtons() As CommandBarButton
     Private Application1 As Outlook.Application = appInfo.OutlookApp
     Private flagCreated As Boolean
     Private apmid1 As String = ""
@@ -84,14 +84,14 @@ Partial Public Class InspectorWrapper
 
     Private Sub CurrentInsp_Close() Handles CurrentInsp.Close
         On Error Resume Next
-        RemoveToolbar1()
+        RemoveToolbar()
         If Not CurrentMail Is Nothing Then
             CurrentMail = Nothing
         End If
         myApplicationWrapper.allExplorerHelper.allInspHelper.KillInsp(_intID, Me)
     End Sub
 
-    Private Sub showabout()
+    Private Sub ShowAbout()
         Dim aboutForm As New ZalmeniaAbout
         aboutForm.ShowDialog()
     End Sub
@@ -99,7 +99,7 @@ Partial Public Class InspectorWrapper
     Public Sub CreateProfileBar(ByVal profile As String)
         Dim cUsrDoc As New System.Xml.XmlDocument
         Dim aDocument As New System.Xml.XmlDocument
-        ProfileButtonNavigator1 = Nothing
+        ProfileButtonNavigator = Nothing
         Try
             Dim pNavtr As System.Xml.XmlNodeList
             Try
@@ -109,7 +109,7 @@ Partial Public Class InspectorWrapper
                     For i As Integer = 0 To pNavtr.Count - 1
                         If pNavtr(i).Attributes(1).Value = profile Then
                             ZalmeniaButtonNavigator = pNavtr(i).SelectNodes("button")
-                            ProfileButtonNavigator1 = pNavtr(i).SelectNodes("button")
+                            ProfileButtonNavigator = pNavtr(i).SelectNodes("button")
                             Exit For
                         End If
                     Next
@@ -119,8 +119,8 @@ Partial Public Class InspectorWrapper
                 aDocument.Save(CUAppDATA & "\Zalmenia\csaddin.xml")
                 aDocument = Nothing
                 cUsrDoc = Nothing
-                If Not ProfileButtonNavigator1 Is Nothing Then
-                    GenerateProfileButtons1(ProfileButtonNavigator1)
+                If Not ProfileButtonNavigator Is Nothing Then
+                    GenerateProfileButtons(ProfileButtonNavigator)
                 Else
                     MsgBox("There are no buttons for this profile", MsgBoxStyle.Information, "Zalmenia")
                 End If
@@ -309,7 +309,7 @@ Partial Public Class InspectorWrapper
             optFm = Nothing
 
             If CFD = 1 Then
-                If JustRemoveToolbar1() Then
+                If RemoveToolbar() Then
                     If ReadXml() Then
                         CreateToolbarForReadMail(CurrentInsp)
                     Else
