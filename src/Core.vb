@@ -339,11 +339,11 @@ Public Class Core
         Return result
     End Function
     Private Shared Function GetProfileNode(ByVal profile As String) As XmlNodeList
-        Dim cnfgfile As New XmlDocument
+        Dim configDoc As New XmlDocument
         Dim result As XmlNodeList = Nothing
         Try
-            cnfgfile.Load(CUAppDATA + "\Zalmenia\zalmenia_config.xml")
-            Dim nodes As XmlNodeList = cnfgfile.SelectNodes("//outlookProfiles/profile")
+            configDoc.Load(CUAppDATA + "\Zalmenia\zalmenia_config.xml")
+            Dim nodes As XmlNodeList = configDoc.SelectNodes("//outlookProfiles/profile")
             If (nodes.Count > 0) Then
                 For i As Integer = 0 To nodes.Count - 1
                     If nodes(i).Attributes(1).Value = profile Then
@@ -443,9 +443,9 @@ Public Class Core
 
                     'getting the https upload file
                     GetCreds()
-                    Dim oxmldoc As New XmlDocument
-                    oxmldoc.Load(mdlZalmenia.CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                    theSoket = oxmldoc.SelectSingleNode("//sec_soket").InnerText
+                    Dim configDoc As New XmlDocument
+                    configDoc.Load(mdlZalmenia.CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                    theSoket = configDoc.SelectSingleNode("//sec_soket").InnerText
                 Catch ex As Exception
                     MessageBox.Show("Error while reading GetCreds: " & ex.Message & vbNewLine & ex.StackTrace, "Zalmenia")
                     Addtrace("Error while GetCreds: " & ex.Message)

@@ -97,28 +97,28 @@ Partial Public Class InspectorWrapper
     End Sub
 
     Public Sub CreateProfileBar(ByVal profile As String)
-        Dim cUsrDoc As New System.Xml.XmlDocument
-        Dim aDocument As New System.Xml.XmlDocument
+        Dim configDoc As New System.Xml.XmlDocument
+        Dim settingsDoc As New System.Xml.XmlDocument
         ProfileButtonNavigator = Nothing
         Try
-            Dim pNavtr As System.Xml.XmlNodeList
+            Dim profiles As System.Xml.XmlNodeList
             Try
-                cUsrDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                pNavtr = cUsrDoc.SelectNodes("//outlookProfiles/profile")
-                If pNavtr.Count > 0 Then
-                    For i As Integer = 0 To pNavtr.Count - 1
-                        If pNavtr(i).Attributes(1).Value = profile Then
-                            ZalmeniaButtonNavigator = pNavtr(i).SelectNodes("button")
-                            ProfileButtonNavigator = pNavtr(i).SelectNodes("button")
+                configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                profiles = configDoc.SelectNodes("//outlookProfiles/profile")
+                If profiles.Count > 0 Then
+                    For i As Integer = 0 To profiles.Count - 1
+                        If profiles(i).Attributes(1).Value = profile Then
+                            ZalmeniaButtonNavigator = profiles(i).SelectNodes("button")
+                            ProfileButtonNavigator = profiles(i).SelectNodes("button")
                             Exit For
                         End If
                     Next
                 End If
-                aDocument.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
-                aDocument.SelectSingleNode("//Profile").InnerText = profile
-                aDocument.Save(CUAppDATA & "\Zalmenia\csaddin.xml")
-                aDocument = Nothing
-                cUsrDoc = Nothing
+                settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
+                settingsDoc.SelectSingleNode("//Profile").InnerText = profile
+                settingsDoc.Save(CUAppDATA & "\Zalmenia\csaddin.xml")
+                settingsDoc = Nothing
+                configDoc = Nothing
                 If Not ProfileButtonNavigator Is Nothing Then
                     GenerateProfileButtons(ProfileButtonNavigator)
                 Else
@@ -128,8 +128,8 @@ Partial Public Class InspectorWrapper
                 Addtrace("Error while changing profile - " & ex.Message)
             End Try
         Finally
-            aDocument = Nothing
-            cUsrDoc = Nothing
+            settingsDoc = Nothing
+            configDoc = Nothing
         End Try
     End Sub
 
@@ -327,10 +327,10 @@ Partial Public Class InspectorWrapper
 
     Public Shared Function ReadXml() As Boolean
 
-        Dim cUsrDoc As New System.Xml.XmlDocument
+        Dim configDoc As New System.Xml.XmlDocument
         Dim slctProfile As String
-        Dim aDocument As System.Xml.XmlDocument
-        Dim pNavtr As System.Xml.XmlNodeList
+        Dim settingsDoc As System.Xml.XmlDocument
+        Dim profiles As System.Xml.XmlNodeList
         Dim aUrl As String
         Try
             If Not File.Exists(CUAppDATA & "\Zalmenia\zalmenia_config.xml") Then
@@ -343,53 +343,53 @@ Partial Public Class InspectorWrapper
 
                 slctProfile = ""
                 Try
-                    cUsrDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                    pNavtr = cUsrDoc.SelectNodes("//outlookProfiles/profile")
-                    aDocument = New XmlDocument
+                    configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                    profiles = configDoc.SelectNodes("//outlookProfiles/profile")
+                    settingsDoc = New XmlDocument
 
                     If File.Exists(CUAppDATA & "\Zalmenia\csaddin.xml") Then
                         Try
-                            aDocument.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
-                            aUrl = aDocument.SelectSingleNode("//URL").InnerText
+                            settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
+                            aUrl = settingsDoc.SelectSingleNode("//URL").InnerText
                             strUrl = aUrl
                             If aUrl.StartsWith("http://", StringComparison.Ordinal) Then
                                 strUrl = aUrl.Substring(7, aUrl.Length - 7)
                             ElseIf aUrl.StartsWith("https://", StringComparison.Ordinal) Then
                                 strUrl = aUrl.Substring(8)
                             End If
-                            uname = Decrypt(aDocument.SelectSingleNode("//user").InnerText, EncrKey)
-                            pkey = Decrypt(aDocument.SelectSingleNode("//Password").InnerText, EncrKey)
-                            cmpcd = Decrypt(aDocument.SelectSingleNode("//CompanyID").InnerText, EncrKey)
-                            FrameWidth = aDocument.SelectSingleNode("//FrameWidth").InnerText
-                            PHeight = aDocument.SelectSingleNode("//PopupHeight").InnerText
-                            PWidth = aDocument.SelectSingleNode("//PopupWidth").InnerText
+                            uname = Decrypt(settingsDoc.SelectSingleNode("//user").InnerText, EncrKey)
+                            pkey = Decrypt(settingsDoc.SelectSingleNode("//Password").InnerText, EncrKey)
+                            cmpcd = Decrypt(settingsDoc.SelectSingleNode("//CompanyID").InnerText, EncrKey)
+                            FrameWidth = settingsDoc.SelectSingleNode("//FrameWidth").InnerText
+                            PHeight = settingsDoc.SelectSingleNode("//PopupHeight").InnerText
+                            PWidth = settingsDoc.SelectSingleNode("//PopupWidth").InnerText
                         Catch ex As Exception
                             Addtrace("ERROR OCCURED WHILE READING USER XML IN READXML - " & ex.Message)
                         End Try
-                        If aDocument.SelectSingleNode("//Profile").InnerText = "" Or aDocument.SelectSingleNode("//Profile").InnerText = Nothing Then
-                            ZalmeniaButtonNavigator = cUsrDoc.SelectNodes("//outlookProfiles/profile")
+                        If settingsDoc.SelectSingleNode("//Profile").InnerText = "" Or settingsDoc.SelectSingleNode("//Profile").InnerText = Nothing Then
+                            ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
 
                             Return True
                         Else
-                            slctProfile = aDocument.SelectSingleNode("//Profile").InnerText
+                            slctProfile = settingsDoc.SelectSingleNode("//Profile").InnerText
                         End If
                         If slctProfile = Nothing Or slctProfile = "" Then
                             My.Computer.FileSystem.CopyFile(AppPath & "zalmenia_config.xml", CUAppDATA & "\Zalmenia\zalmenia_config.xml", True)
                         Else
-                            If pNavtr.Count > 0 Then
-                                For i As Integer = 0 To pNavtr.Count - 1
-                                    If pNavtr(i).Attributes.Count > 0 Then
-                                        If pNavtr(i).Attributes(1).Value = slctProfile Then
-                                            ZalmeniaButtonNavigator = pNavtr(i).SelectNodes("button")
+                            If profiles.Count > 0 Then
+                                For i As Integer = 0 To profiles.Count - 1
+                                    If profiles(i).Attributes.Count > 0 Then
+                                        If profiles(i).Attributes(1).Value = slctProfile Then
+                                            ZalmeniaButtonNavigator = profiles(i).SelectNodes("button")
                                         End If
                                     End If
                                 Next
                             Else
-                                ZalmeniaButtonNavigator = cUsrDoc.SelectNodes("//outlookProfiles/profile")
+                                ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
                             End If
                         End If
                     Else
-                        ZalmeniaButtonNavigator = cUsrDoc.SelectNodes("//outlookProfiles/profile")
+                        ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
                     End If
 
                 Catch ex As Exception
@@ -398,13 +398,13 @@ Partial Public Class InspectorWrapper
                 End Try
 
                 'Retreive all the application information from the XML
-                sec_soket = cUsrDoc.SelectSingleNode("//sec_soket").InnerText
-                strUrlFromXml = "/" & cUsrDoc.SelectSingleNode("//url").InnerText
+                sec_soket = configDoc.SelectSingleNode("//sec_soket").InnerText
+                strUrlFromXml = "/" & configDoc.SelectSingleNode("//url").InnerText
 
                 If strUrlFromXml Is Nothing OrElse strUrlFromXml = "" Then
                     strUrlFromXml = "/zalmenia/outlook/email_in.php?"
                 End If
-                strComposeZalmeniaName = cUsrDoc.SelectSingleNode("//ComposeButton").InnerText
+                strComposeZalmeniaName = configDoc.SelectSingleNode("//ComposeButton").InnerText
                 Return True
             End If
         Catch ex As Exception
@@ -418,7 +418,7 @@ Partial Public Class InspectorWrapper
             End If
             Return False
         Finally
-            cUsrDoc = Nothing
+            configDoc = Nothing
         End Try
     End Function
 
@@ -454,18 +454,18 @@ Partial Public Class InspectorWrapper
 
     Private Sub CurrentMail_Open(ByRef Cancel As Boolean) Handles CurrentMail.Open
 
-        Dim evdsi As String
+        Dim outlookVersion As String
 
         If TypeOf CurrentMail Is Outlook.MailItem Then
             If Not CurrentMail.EntryID Is Nothing Then
 
-                evdsi = appInfo.OutlookApp.Version.Substring(0, 2)
+                outlookVersion = appInfo.OutlookApp.Version.Substring(0, 2)
 
-                If evdsi = "11" Then
+                If outlookVersion = "11" Then
                     If CurrentInsp.EditorType = Microsoft.Office.Interop.Outlook.OlEditorType.olEditorHTML Then
                         CreateToolbarForReadMail(CurrentMail.GetInspector)
                     End If
-                ElseIf evdsi = "12" Then
+                ElseIf outlookVersion = "12" Then
                     If CurrentInsp.EditorType = Microsoft.Office.Interop.Outlook.OlEditorType.olEditorWord Then
                         CreateToolbarForReadMail(CurrentMail.GetInspector)
                     End If
@@ -487,9 +487,9 @@ Partial Public Class InspectorWrapper
         If File.Exists(CUAppDATA & "\Zalmenia\zalmenia_config.xml") Then
 
             Try
-                Dim docc As New XmlDocument
-                docc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                theSoket = docc.SelectSingleNode("//sec_soket").InnerText
+                Dim configDoc As New XmlDocument
+                configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                theSoket = configDoc.SelectSingleNode("//sec_soket").InnerText
             Catch eex As Exception
                 MessageBox.Show("Error while reading GetCreds: " & eex.Message & vbNewLine & eex.StackTrace, "Zalmenia")
                 Addtrace("Error while GetCreds: " & eex.Message)

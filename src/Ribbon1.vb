@@ -72,14 +72,14 @@ Public Class Ribbon1
 
     Public Sub ProfileButtonClick(ByVal control As Microsoft.Office.Core.IRibbonControl)
         Dim selChoice As Windows.Forms.DialogResult
-        Dim objDoc As New XmlDocument
-        objDoc.XmlResolver = Nothing
+        Dim settingsDoc As New XmlDocument
+        settingsDoc.XmlResolver = Nothing
         Dim theApp As Outlook.Application
         Try
 
-            objDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
-            objDoc.SelectSingleNode("//Profile").InnerText = control.Tag
-            objDoc.Save(CUAppDATA & "\Zalmenia\csaddin.xml")
+            settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
+            settingsDoc.SelectSingleNode("//Profile").InnerText = control.Tag
+            settingsDoc.Save(CUAppDATA & "\Zalmenia\csaddin.xml")
             theApp = New Outlook.Application
             selChoice = MessageBox.Show("Please restart Outlook for the changes to take effect.." & vbCrLf & "Do you want to close it?", "Zalmenia", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If selChoice = Windows.Forms.DialogResult.Yes Then
@@ -90,7 +90,7 @@ Public Class Ribbon1
         Catch ex As Exception
             MessageBox.Show("Err ProfileBtnClick: " & ex.Message & ex.StackTrace)
         Finally
-            objDoc = Nothing
+            settingsDoc = Nothing
             ribbon.Invalidate()
 
 
@@ -102,10 +102,10 @@ Public Class Ribbon1
 
         If System.IO.File.Exists(CUAppDATA & "\Zalmenia\zalmenia_config.xml") Then
             Try
-                Dim xDoc As New XmlDocument
-                xDoc.XmlResolver = Nothing
-                xDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                theSoket = xDoc.SelectSingleNode("//sec_soket").InnerText
+                Dim configDoc As New XmlDocument
+                configDoc.XmlResolver = Nothing
+                configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                theSoket = configDoc.SelectSingleNode("//sec_soket").InnerText
             Catch ex As Exception
                 MessageBox.Show("Error while reading GetCreds: " & ex.Message & vbCrLf & ex.StackTrace, "Zalmenia")
                 Addtrace("Error while GetCreds: " & ex.Message)
@@ -539,25 +539,25 @@ GotoNextAtt:
 #Region "Ribbon Callbacks"
 
     Private Sub GetCurProfileNode()
-        Dim loclConD As New XmlDocument
-        Dim profD As New XmlDocument
+        Dim settingsDoc As New XmlDocument
+        Dim configDoc As New XmlDocument
 
-        If loclConD.SelectSingleNode("//Profile").InnerText = "" Or loclConD.SelectSingleNode("//Profile").InnerText = Nothing Then
+        If settingsDoc.SelectSingleNode("//Profile").InnerText = "" Or settingsDoc.SelectSingleNode("//Profile").InnerText = Nothing Then
 
 
-            ZalmeniaButtonNavigator = profD.SelectNodes("//outlookProfiles/profile")
+            ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
         End If
 
 
     End Sub
 
     Private Function GetProfileNode(ByVal profile As String) As XmlNodeList
-        Dim configD As New XmlDocument
-        configD.XmlResolver = Nothing
+        Dim configDoc As New XmlDocument
+        configDoc.XmlResolver = Nothing
         Dim btnsOfCurrProf As XmlNodeList = Nothing
         Try
-            configD.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-            Dim profiles As XmlNodeList = configD.SelectNodes("//outlookProfiles/profile")
+            configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+            Dim profiles As XmlNodeList = configDoc.SelectNodes("//outlookProfiles/profile")
             If profiles.Count > 0 Then
                 For i As Integer = 0 To profiles.Count - 1
                     If profiles(i).Attributes(1).Value = profile Then
@@ -688,11 +688,11 @@ GotoNextAtt:
             tmpNode.AppendChild(tmpNode1)
             tmpNode = tmpNode1
 
-            Dim configD As New XmlDocument
-            configD.XmlResolver = Nothing
-            configD.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+            Dim configDoc As New XmlDocument
+            configDoc.XmlResolver = Nothing
+            configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
 
-            Dim profiles As XmlNodeList = configD.SelectNodes("//outlookProfiles/profile")
+            Dim profiles As XmlNodeList = configDoc.SelectNodes("//outlookProfiles/profile")
             For Each xn As XmlNode In profiles
                 If xn.ChildNodes.Count > 0 Then
                     tmpNode1 = tmpDoc.CreateElement("button")
@@ -761,10 +761,10 @@ GotoNextAtt:
 
             Dim mailNode As XmlNodeList
             If System.IO.File.Exists(CUAppDATA & "\Zalmenia\csaddin.xml") Then
-                Dim csaddinD As New XmlDocument
-                csaddinD.XmlResolver = Nothing
-                csaddinD.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
-                ProfileName = csaddinD.SelectSingleNode("//Profile").InnerText
+                Dim settingsDoc As New XmlDocument
+                settingsDoc.XmlResolver = Nothing
+                settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
+                ProfileName = settingsDoc.SelectSingleNode("//Profile").InnerText
 
                 mailNode = GetProfileNode(ProfileName)
                 If Not mailNode Is Nothing Then
@@ -823,7 +823,7 @@ GotoNextAtt:
 
                     Next
 
-                    csaddinD = Nothing
+                    settingsDoc = Nothing
 
 
                 End If
@@ -1061,8 +1061,8 @@ GotoNextAtt:
     End Sub
 
     Public Shared Function ReadXml() As Boolean
-        Dim conXml As New XmlDocument
-        conXml.XmlResolver = Nothing
+        Dim configDoc As New XmlDocument
+        configDoc.XmlResolver = Nothing
         Try
 
             If Not System.IO.File.Exists(CUAppDATA & "\Zalmenia\zalmenia_config.xml") Then
@@ -1074,14 +1074,14 @@ GotoNextAtt:
             Dim tmpProf As String = ""
             Try
 
-                conXml.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
-                Dim profiles As XmlNodeList = conXml.SelectNodes("//outlookProfiles/profile")
-                Dim objCon As New XmlDocument
-                objCon.XmlResolver = Nothing
+                configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
+                Dim profiles As XmlNodeList = configDoc.SelectNodes("//outlookProfiles/profile")
+                Dim settingsDoc As New XmlDocument
+                settingsDoc.XmlResolver = Nothing
                 If System.IO.File.Exists(CUAppDATA & "\Zalmenia\csaddin.xml") Then
                     Try
-                        objCon.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
-                        Dim strLoad As String = objCon.SelectSingleNode("//URL").InnerText
+                        settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
+                        Dim strLoad As String = settingsDoc.SelectSingleNode("//URL").InnerText
                         MsgBox(strLoad)
                         mdlZalmenia.strUrl = strLoad
 
@@ -1091,24 +1091,24 @@ GotoNextAtt:
                             mdlZalmenia.strUrl = strLoad.Substring(8)
                         End If
 
-                        mdlZalmenia.uname = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//user").InnerText, EncrKey)
-                        mdlZalmenia.pkey = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//Password").InnerText, EncrKey)
-                        mdlZalmenia.cmpcd = mdlZalmenia.Decrypt(objCon.SelectSingleNode("//CompanyID").InnerText, EncrKey)
-                        mdlZalmenia.FrameWidth = objCon.SelectSingleNode("//FrameWidth").InnerText
+                        mdlZalmenia.uname = mdlZalmenia.Decrypt(settingsDoc.SelectSingleNode("//user").InnerText, EncrKey)
+                        mdlZalmenia.pkey = mdlZalmenia.Decrypt(settingsDoc.SelectSingleNode("//Password").InnerText, EncrKey)
+                        mdlZalmenia.cmpcd = mdlZalmenia.Decrypt(settingsDoc.SelectSingleNode("//CompanyID").InnerText, EncrKey)
+                        mdlZalmenia.FrameWidth = settingsDoc.SelectSingleNode("//FrameWidth").InnerText
 
-                        mdlZalmenia.PHeight = objCon.SelectSingleNode("//PopupHeight").InnerText
-                        mdlZalmenia.PWidth = objCon.SelectSingleNode("//PopupWidth").InnerText
+                        mdlZalmenia.PHeight = settingsDoc.SelectSingleNode("//PopupHeight").InnerText
+                        mdlZalmenia.PWidth = settingsDoc.SelectSingleNode("//PopupWidth").InnerText
 
                     Catch ex As Exception
                         MessageBox.Show("ERROR OCCURED WHILE READING USER XML IN READXML - " & ex.Message)
                     End Try
-                    If objCon.SelectSingleNode("//Profile").InnerText = "" Or objCon.SelectSingleNode("//Profile").InnerText = Nothing Then
+                    If settingsDoc.SelectSingleNode("//Profile").InnerText = "" Or settingsDoc.SelectSingleNode("//Profile").InnerText = Nothing Then
 
-                        ZalmeniaButtonNavigator = conXml.SelectNodes("//outlookProfiles/profile")
+                        ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
                         Return True
                     End If
 
-                    tmpProf = objCon.SelectSingleNode("//Profile").InnerText
+                    tmpProf = settingsDoc.SelectSingleNode("//Profile").InnerText
                     If tmpProf = Nothing Or tmpProf = "" Then
                         My.Computer.FileSystem.CopyFile(AppPath & "zalmenia_config.xml", CUAppDATA & "\Zalmenia\zalmenia_config.xml", True)
                     Else
@@ -1127,13 +1127,13 @@ GotoNextAtt:
                             Next
 
                         Else
-                            ZalmeniaButtonNavigator = conXml.SelectNodes("//outlookProfiles/profile")
+                            ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
 
                         End If
                     End If
 
                 Else
-                    ZalmeniaButtonNavigator = conXml.SelectNodes("//outlookProfiles/profile")
+                    ZalmeniaButtonNavigator = configDoc.SelectNodes("//outlookProfiles/profile")
                 End If
 
             Catch ex As Exception
@@ -1142,7 +1142,7 @@ GotoNextAtt:
             End Try
 
 
-            strUrlFromXml = "/" & conXml.SelectSingleNode("//url").InnerText
+            strUrlFromXml = "/" & configDoc.SelectSingleNode("//url").InnerText
             If strUrlFromXml = "/" Then strUrlFromXml = "/zalmenia/outlook/email_in.php?"
 
             Return True
@@ -1153,7 +1153,7 @@ GotoNextAtt:
             MsgBox("Exception while reading configuration xml file." & vbCrLf & "Please restart Outlook", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly + MsgBoxStyle.SystemModal)
             Return False
         Finally
-            conXml = Nothing
+            configDoc = Nothing
 
         End Try
     End Function
