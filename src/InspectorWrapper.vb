@@ -522,9 +522,9 @@ Partial Public Class InspectorWrapper
         redSafeMail = CreateObject("Redemption.SafeMailItem")
         currMail = MailObject
         redSafeMail.Item = currMail
-        Dim PR_HEADER As Integer = &H65001E
+        Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
 
-        theEmailID = redSafeMail.Fields(PR_HEADER)
+        theEmailID = redSafeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
 
         Try
             For t As Integer = 0 To ZalmeniaButtonNavigator.Count - 1
@@ -1059,10 +1059,10 @@ attSkip4:
 
                 For i = 1 To .Count
 
-                    If .Item(i).Type = 1 Then
+                    If .Item(i).Type = Outlook.OlMailRecipientType.olTo Then
 
                         Email_to += .Item(i).AddressEntry.Address & ";"
-                    ElseIf .Item(i).Type = 2 Then
+                    ElseIf .Item(i).Type = Outlook.OlMailRecipientType.olCC Then
 
                         Email_cc += .Item(i).Address & ";"
 
@@ -1118,8 +1118,8 @@ attSkip4:
             redSafeMail = CreateObject("Redemption.SafeMailItem")
             currMail = thisIns1
             redSafeMail.Item = currMail
-            Dim PR_HEADER As Integer = &H65001E
-            theAddress = redSafeMail.Fields(PR_HEADER)
+            Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
+            theAddress = redSafeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
 
             With appInfo.OutlookApp.ActiveInspector.CurrentItem
                 theSubject = .Subject

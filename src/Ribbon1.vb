@@ -116,7 +116,7 @@ Public Class Ribbon1
         Dim chkerrA As Boolean = False
         Dim stringMailID As String = ""
         Dim tmpMailTyp As String = ""
-        Dim tmpEnId As String = ""
+        Dim theEmailID As String = ""
         Dim tmpHTMLB As String
         Dim popframe As frmBrowser
         Dim mail1 As Microsoft.Office.Interop.Outlook.MailItem
@@ -140,11 +140,11 @@ Public Class Ribbon1
             Exit Sub
         End If
 
-        Dim msg1 = CreateObject("Redemption.SafeMailItem")
+        Dim safeMail = CreateObject("Redemption.SafeMailItem")
 
-        msg1.Item = mail1
-        Dim myintID As Integer = 6619166
-        tmpEnId = msg1.Fields(myintID)
+        safeMail.Item = mail1
+        Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
+        theEmailID = safeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
         Try
             Dim part As String() = control.Tag.ToString.Split(":")
             tmpMailTyp = part(1)
@@ -157,7 +157,7 @@ Public Class Ribbon1
             If tmpMailTyp = "2" Then
                 If strUrl IsNot Nothing OrElse strUrl <> "" Then
                     popframe = New frmBrowser
-                    Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & tmpEnId
+                    Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & theEmailID
                     popframe.RedirectToUrl = If(mdlZalmenia.theSoket = "1", "https://", "http://") & sml
                     popframe.Show()
                     popframe.Visible = False
@@ -986,10 +986,10 @@ GotoNextAtt:
         Dim tmpSUBJ As String = ""
         Try
 
-            Dim msg1 = CreateObject("Redemption.SafeMailItem")
-            msg1.Item = tmpMailItem
-            Dim myintID As Integer = 6619166
-            tmpEmail = msg1.Fields(myintID)
+            Dim safeMail = CreateObject("Redemption.SafeMailItem")
+            safeMail.Item = tmpMailItem
+            Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
+            tmpEmail = safeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
             With tmpMailItem
                 tmpSUBJ = .Subject
                 tmpSName = .SenderName
