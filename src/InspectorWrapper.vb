@@ -908,17 +908,17 @@ attSkip:
 
                             If Not internetHeader = "" Then
 
-                                Dim tookenHeaders() As String = internetHeader.Split(vbCr)
-                                Dim CP As String
-                                Dim tokenVars() As String
+                                Dim headerLines() As String = internetHeader.Split(vbCr)
+                                Dim headerLine As String
+                                Dim headerParts() As String
 
-                                For Each CP In tookenHeaders
-                                    If CP.Contains("JOBID") OrElse CP.Contains("RECID") Then
-                                        tokenVars = CP.Split(CChar(":"))
-                                        If tokenVars(0).Trim = "JOBID" Then
-                                            atUrl = atUrl & "&JBCID=" & Uri.EscapeDataString(tokenVars(1).Trim)
-                                        ElseIf tokenVars(0).Trim = "RECID" Then
-                                            atUrl = atUrl & "&RECID=" & Uri.EscapeDataString(tokenVars(1).Trim)
+                                For Each headerLine In headerLines
+                                    If headerLine.Contains("JOBID") OrElse headerLine.Contains("RECID") Then
+                                        headerParts = headerLine.Split(CChar(":"))
+                                        If headerParts(0).Trim = "JOBID" Then
+                                            atUrl = atUrl & "&JBCID=" & Uri.EscapeDataString(headerParts(1).Trim)
+                                        ElseIf headerParts(0).Trim = "RECID" Then
+                                            atUrl = atUrl & "&RECID=" & Uri.EscapeDataString(headerParts(1).Trim)
                                         End If
 
                                     End If

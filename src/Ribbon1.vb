@@ -443,26 +443,26 @@ GotoNextAtt:
                         Try
                             rMail = New Redemption.SafeMailItem
                             rMail.Item = mail1
-                            Dim tmpInetHeader = ""
+                            Dim internetHeader = ""
                             Try
-                                tmpInetHeader = rMail(8192030)
+                                internetHeader = rMail(8192030)
                             Catch ex As Exception
                                 MessageBox.Show("Redemption libraries might not have registered correctly." & vbCrLf & "Please try after reinstalling.", "Zalmenia", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Addtrace("Error while getting internet headers. Details: " & ex.Message)
                             End Try
-                            If tmpInetHeader <> "" Then
+                            If internetHeader <> "" Then
 
-                                Dim tmpHArr As String() = tmpInetHeader.Split(vbCr)
+                                Dim headerLines As String() = internetHeader.Split(vbCr)
 
-                                For Each tmpArr In tmpHArr
+                                For Each headerLine In headerLines
 
-                                    If tmpArr.Contains("JOBID") OrElse tmpArr.Contains("RECID") Then
-                                        Dim tmpned As String() = tmpArr.Split(":")
+                                    If headerLine.Contains("JOBID") OrElse headerLine.Contains("RECID") Then
+                                        Dim headerParts As String() = headerLine.Split(":")
 
-                                        If tmpned(0).Trim = "JOBID" Then
-                                            popupStr = popupStr & "&JBCID=" & Uri.EscapeDataString(tmpned(1).Trim)
-                                        ElseIf tmpned(0).Trim = "RECID" Then
-                                            popupStr = popupStr & "&RECID=" & Uri.EscapeDataString(tmpned(1).Trim)
+                                        If headerParts(0).Trim = "JOBID" Then
+                                            popupStr = popupStr & "&JBCID=" & Uri.EscapeDataString(headerParts(1).Trim)
+                                        ElseIf headerParts(0).Trim = "RECID" Then
+                                            popupStr = popupStr & "&RECID=" & Uri.EscapeDataString(headerParts(1).Trim)
                                         End If
                                     End If
                                 Next
