@@ -501,7 +501,7 @@ Partial Public Class InspectorWrapper
         Dim ifFldrErr As Boolean = False
         Dim ifUpldFiles As Boolean = False
         Dim ifAttErr As Boolean = False
-        Dim atCountTitle As String = ""
+        Dim buttonContent As String = ""
         Dim browserForm As frmBrowser = Nothing
         Dim mailId As String = ""
 
@@ -532,7 +532,7 @@ Partial Public Class InspectorWrapper
 
                 If ZalmeniaButtonNavigator(t).Attributes.GetNamedItem("label").Value = Ctrl.Caption Then
 
-                    atCountTitle = ZalmeniaButtonNavigator(t).Attributes.GetNamedItem("content").Value
+                    buttonContent = ZalmeniaButtonNavigator(t).Attributes.GetNamedItem("content").Value
                     Exit For
                 End If
 
@@ -543,22 +543,22 @@ Partial Public Class InspectorWrapper
             Dim onlyName As Boolean = False
 
             If theSepFields(0) = "1001" OrElse theSepFields(0) = "1002" OrElse theSepFields(0) = "1003" Then
-                atCountTitle = 1
+                buttonContent = 1
                 onlyName = True
             End If
             If theSepFields(0) = "1004" Then
-                atCountTitle = 2
+                buttonContent = 2
             End If
 
 
-            If atCountTitle = "2" Then
+            If buttonContent = "2" Then
 
                 theSepFields = Ctrl.Tag.ToString.Split(New Char() {CChar(":")})
                 RstrLink = ""
 
                 If Not strUrl Is Nothing AndAlso Not strUrl = "" Then
-                    Dim aUrl1 As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & theSepFields(0) & "&cntFlag=" & atCountTitle & "&emailid=" & theEmailID
-                    RstrLink = If(theSoket = "1", "https://", "http://") & aUrl1
+                    Dim pageUrl As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & theSepFields(0) & "&cntFlag=" & buttonContent & "&emailid=" & theEmailID
+                    RstrLink = If(theSoket = "1", "https://", "http://") & pageUrl
                     If Not RstrLink = "" And Not RstrLink Is Nothing Then
 
                         msgId = RstrLink
@@ -653,7 +653,7 @@ Partial Public Class InspectorWrapper
 attSkip:
 
                         Dim webread As New Net.WebClient
-                        Dim oStr As String = ""
+                        Dim uploadUrl As String = ""
 
                         If chkattach = False Then
                             Try
@@ -664,16 +664,16 @@ attSkip:
                                     If Not strUrl = "" Then
 
                                         If theSoket = "1" Then
-                                            oStr = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                            uploadUrl = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
 
                                         Else
-                                            oStr = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                            uploadUrl = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
 
                                         End If
 
                                         webread.Headers.Add("Content-Type", "binary/octet-stream")
                                         Dim result() As Byte
-                                        result = webread.UploadFile(oStr, "POST", saveFileName)
+                                        result = webread.UploadFile(uploadUrl, "POST", saveFileName)
                                         getFolderExists = System.Text.Encoding.ASCII.GetString(result).Trim()
                                         If Not getFolderExists.Trim = "1" Then
 
@@ -708,7 +708,7 @@ attSkip:
                     SendAttList(CurrentInsp.CurrentItem, mailId)
 
 
-                    If atCountTitle = "1" Then
+                    If buttonContent = "1" Then
                         Try
                             Dim webMsg As New Net.WebClient
 
@@ -725,8 +725,8 @@ attSkip:
                             End If
 
                             webMsg.Headers.Add("Content-Type", "binary/octet-stream")
-                            Dim nonimg As Byte() = webMsg.UploadFile(aUrl, "POST", strOLMsg)
-                            getFolderExists = System.Text.Encoding.UTF8.GetString(nonimg, 0, nonimg.Length).Trim()
+                            Dim response As Byte() = webMsg.UploadFile(aUrl, "POST", strOLMsg)
+                            getFolderExists = System.Text.Encoding.UTF8.GetString(response, 0, response.Length).Trim()
                             webMsg.Dispose()
                             File.Delete(strOLMsg)
 
@@ -747,7 +747,7 @@ attSkip:
                             MsgBox("Error occured while saving mail content. ")
                         End Try
 
-                        Dim mOStr As String = ""
+                        Dim uploadUrl As String = ""
                         Dim webread As New Net.WebClient
 
                         Try
@@ -756,15 +756,15 @@ attSkip:
                             Else
 
                                 If theSoket = "1" Then
-                                    mOStr = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                    uploadUrl = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
 
                                 Else
-                                    mOStr = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                    uploadUrl = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
 
                                 End If
                                 webread.Headers.Add("Content-Type", "binary/octet-stream")
-                                Dim nonimg As Byte() = webread.UploadFile(mOStr, "POST", tmpFldr & "\Zalmenia\message.html")
-                                Dim msgOutput As String = System.Text.Encoding.UTF8.GetString(nonimg, 0, nonimg.Length).Trim()
+                                Dim response As Byte() = webread.UploadFile(uploadUrl, "POST", tmpFldr & "\Zalmenia\message.html")
+                                Dim msgOutput As String = System.Text.Encoding.UTF8.GetString(response, 0, response.Length).Trim()
 
                             End If
 
@@ -795,8 +795,8 @@ attSkip:
 
                     CreateLinkWithAtts(theSepFields(0))
                     If Not RstrLink = "" And Not RstrLink Is Nothing Then
-                        Dim atUrl As String = RstrLink & "&mailId=" & mailId & "&cntFlag=" & atCountTitle
-                        If atCountTitle = "1" Then
+                        Dim atUrl As String = RstrLink & "&mailId=" & mailId & "&cntFlag=" & buttonContent
+                        If buttonContent = "1" Then
                             If FrameWidth <> "" Then
                                 atUrl = atUrl & "&frameWidth=" & FrameWidth
                             Else
@@ -827,38 +827,38 @@ attSkip:
                                     File.AppendAllText(tmpFldr & "\Zalmenia\mail_details.php", mailToCcStr)
                                 End If
 
-                                Dim mailRecipStr1 As String = CurrentInsp.Session.CurrentUser.AddressEntry.Address
+                                Dim currentUserAddress As String = CurrentInsp.Session.CurrentUser.AddressEntry.Address
 
-                                Dim Email_name As String
+                                Dim senderName As String
 
-                                Email_name = appInfo.OutlookApp.ActiveInspector.CurrentItem.SenderName
+                                senderName = appInfo.OutlookApp.ActiveInspector.CurrentItem.SenderName
 
-                                If Not Email_name = "" Then
-                                    atUrl &= "&email_fname=" & Uri.EscapeDataString(Email_name)
+                                If Not senderName = "" Then
+                                    atUrl &= "&email_fname=" & Uri.EscapeDataString(senderName)
                                 End If
 
-                                If Not mailRecipStr1 = "" Then
-                                    File.AppendAllText(tmpFldr & "\Zalmenia\mail_details.php", "$email_rcpts='" & PhpQuote(mailRecipStr1) & "';")
+                                If Not currentUserAddress = "" Then
+                                    File.AppendAllText(tmpFldr & "\Zalmenia\mail_details.php", "$email_rcpts='" & PhpQuote(currentUserAddress) & "';")
                                 End If
 
                                 File.AppendAllText(tmpFldr & "\Zalmenia\mail_details.php", vbNewLine & "?> ")
 
-                                Dim madal As String = ""
+                                Dim uploadUrl As String = ""
                                 Dim webread As New Net.WebClient
-                                Dim strmessage_mailrecipt_details As String = ""
+                                Dim detailsOutput As String = ""
 
                                 Try
                                     If Not strUrl = "" Then
 
                                         If theSoket = "1" Then
-                                            madal = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                            uploadUrl = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
 
                                         Else
-                                            madal = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
+                                            uploadUrl = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                                         End If
                                         webread.Headers.Add("Content-Type", "binary/octet-stream")
-                                        Dim nonimg As Byte() = webread.UploadFile(madal, "POST", tmpFldr & "\Zalmenia\mail_details.php")
-                                        strmessage_mailrecipt_details = System.Text.Encoding.UTF8.GetString(nonimg, 0, nonimg.Length).Trim()
+                                        Dim response As Byte() = webread.UploadFile(uploadUrl, "POST", tmpFldr & "\Zalmenia\mail_details.php")
+                                        detailsOutput = System.Text.Encoding.UTF8.GetString(response, 0, response.Length).Trim()
                                     Else
                                         MsgBox("Please provide valid URL in the Options pop-up", MsgBoxStyle.Information, "Zalmenia")
                                     End If
@@ -866,8 +866,8 @@ attSkip:
                                 Catch ex As Exception
                                     MessageBox.Show("Error while sending emails to server." & vbNewLine & "Details: " & ex.Message, "Zalmenia")
                                     Addtrace("Error while sending emails addrs. Details: " & ex.Message)
-                                    If Not strmessage_mailrecipt_details = "" Then
-                                        Addtrace("WebClient Output: " & strmessage_mailrecipt_details)
+                                    If Not detailsOutput = "" Then
+                                        Addtrace("WebClient Output: " & detailsOutput)
                                     End If
                                 Finally
                                     Try
@@ -1014,20 +1014,20 @@ attSkip4:
         End Try
 
         File.AppendAllText(filePath, thetext)
-        Dim ftpLink As String = ""
+        Dim uploadUrl As String = ""
         Dim web As New Net.WebClient
         Try
             If theSoket = "1" Then
-                ftpLink = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & theEntryId
+                uploadUrl = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & theEntryId
 
             Else
-                ftpLink = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & theEntryId
+                uploadUrl = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & theEntryId
 
             End If
 
             web.Headers.Add("Content-Type", "binary/octet-stream")
-            Dim nonimg As Byte() = web.UploadFile(ftpLink, "POST", filePath)
-            Dim outputAtt As String = System.Text.Encoding.UTF8.GetString(nonimg, 0, nonimg.Length).Trim()
+            Dim response As Byte() = web.UploadFile(uploadUrl, "POST", filePath)
+            Dim outputAtt As String = System.Text.Encoding.UTF8.GetString(response, 0, response.Length).Trim()
 
         Catch ex As Exception
             Addtrace("ERROR OCCURED WHILE UPLOADING MAIL CONTENT : " & ex.Message)

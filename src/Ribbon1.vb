@@ -114,23 +114,23 @@ Public Class Ribbon1
         Dim chkerr As Boolean = False
         Dim chkerrU As Boolean = False
         Dim chkerrA As Boolean = False
-        Dim stringMailID As String = ""
-        Dim tmpMailTyp As String = ""
+        Dim mailId As String = ""
+        Dim buttonContent As String = ""
         Dim theEmailID As String = ""
         Dim tmpHTMLB As String
         Dim popframe As frmBrowser
-        Dim mail1 As Microsoft.Office.Interop.Outlook.MailItem
+        Dim mail As Microsoft.Office.Interop.Outlook.MailItem
         If control.Context.ToString = "Microsoft.Office.Interop.Outlook.ExplorerClass" Then
-            Dim myExplorer1 As Microsoft.Office.Interop.Outlook.Explorer
-            myExplorer1 = control.Context
-            mail1 = myExplorer1.Selection(1)
+            Dim myExplorer As Microsoft.Office.Interop.Outlook.Explorer
+            myExplorer = control.Context
+            mail = myExplorer.Selection(1)
         Else
             Dim myInspector As Microsoft.Office.Interop.Outlook.Inspector
             myInspector = control.Context
-            mail1 = myInspector.CurrentItem
+            mail = myInspector.CurrentItem
         End If
 
-        If mail1.MessageClass = "REPORT.IPM.Note.NDR" Then
+        If mail.MessageClass = "REPORT.IPM.Note.NDR" Then
             MessageBox.Show("Processing this email is not allowed. This is not standard email message.", "Zalmenia")
             Exit Sub
         End If
@@ -142,23 +142,23 @@ Public Class Ribbon1
 
         Dim safeMail = CreateObject("Redemption.SafeMailItem")
 
-        safeMail.Item = mail1
+        safeMail.Item = mail
         Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
         theEmailID = safeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
         Try
             Dim part As String() = control.Tag.ToString.Split(":")
-            tmpMailTyp = part(1)
+            buttonContent = part(1)
             Dim chk As Boolean = False
             If part(0) = "1001" OrElse part(0) = "1002" OrElse part(0) = "1003" OrElse part(0) = "1004" Then
-                tmpMailTyp = 1 ' When Profile is Inbox.No use of Zalmenia number in build call
+                buttonContent = 1 ' When Profile is Inbox.No use of Zalmenia number in build call
                 chk = True
 
             End If
-            If tmpMailTyp = "2" Then
+            If buttonContent = "2" Then
                 If strUrl IsNot Nothing OrElse strUrl <> "" Then
                     popframe = New frmBrowser
-                    Dim sml As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & tmpMailTyp & "&emailid=" & theEmailID
-                    popframe.RedirectToUrl = If(mdlZalmenia.theSoket = "1", "https://", "http://") & sml
+                    Dim pageUrl As String = strUrl & strUrlFromXml & "emode=IN&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&apmid=" & part(0) & "&cntFlag=" & buttonContent & "&emailid=" & theEmailID
+                    popframe.RedirectToUrl = If(mdlZalmenia.theSoket = "1", "https://", "http://") & pageUrl
                     popframe.Show()
                     popframe.Visible = False
                     popframe.NavigateBrowser()
@@ -173,18 +173,18 @@ Public Class Ribbon1
             ShowProgressBar()
 
 
-            stringMailID = mail1.EntryID.ToString.Substring(stringMailID.Length / 2)
+            mailId = mail.EntryID.ToString.Substring(mailId.Length / 2)
             Dim theResp As String = ""
             Dim chkClient As New System.Net.WebClient
             Try
                 Dim chkUrl As String
                 If mdlZalmenia.theSoket = "1" Then
-                    chkUrl = "https://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID & "&fileCheck=1"
+                    chkUrl = "https://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId & "&fileCheck=1"
                 Else
-                    chkUrl = "http://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID & "&fileCheck=1"
+                    chkUrl = "http://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId & "&fileCheck=1"
                 End If
                 chkClient.Headers.Add("Content-Type", "binary/octet-stream")
-                Dim postData As Byte() = System.Text.Encoding.ASCII.GetBytes("mailId=" & stringMailID & "&fileCheck=1")
+                Dim postData As Byte() = System.Text.Encoding.ASCII.GetBytes("mailId=" & mailId & "&fileCheck=1")
                 Dim chkData As Byte() = chkClient.UploadData(chkUrl, "POST", postData)
                 theResp = System.Text.Encoding.ASCII.GetString(chkData).Trim
             Catch ex As Exception
@@ -210,26 +210,26 @@ Public Class Ribbon1
 
             If theResp = "0" Then
                 chk = True
-                Dim stringFN As String = ""
+                Dim saveFileName As String = ""
 
-                For Each tmpatt As Outlook.Attachment In mail1.Attachments
+                For Each attachment As Outlook.Attachment In mail.Attachments
                     chkattach = False
-                    Dim attPath As String = GetAttachmentTempPath(tmpatt.FileName)
+                    Dim attPath As String = GetAttachmentTempPath(attachment.FileName)
                     Try
                         If System.IO.File.Exists(attPath) Then
                             If IsFileOpen(attPath) Then
-                                MessageBox.Show("Please close file - """ & tmpatt.FileName.Replace(" ", "_") & """ before proceed.", "Zalmenia", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                MessageBox.Show("Please close file - """ & attachment.FileName.Replace(" ", "_") & """ before proceed.", "Zalmenia", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 GoTo SkipIt
                             End If
                             System.IO.File.Delete(attPath)
 
                         End If
-                        stringFN = attPath
-                        tmpatt.SaveAsFile(stringFN)
+                        saveFileName = attPath
+                        attachment.SaveAsFile(saveFileName)
                     Catch ex As Exception
                         chkattach = True
                         chkerrA = True
-                        Addtrace("Error occured while saving attachment: " & tmpatt.FileName & ex.Message)
+                        Addtrace("Error occured while saving attachment: " & attachment.FileName & ex.Message)
                         GoTo GotoNextAtt
                     End Try
 SkipIt:
@@ -238,17 +238,17 @@ SkipIt:
                     If chkattach = False Then
 
                         Try
-                            If stringFN <> "" And System.IO.File.Exists(stringFN) Then
+                            If saveFileName <> "" And System.IO.File.Exists(saveFileName) Then
                                 theResp = ""
 
                                 If mdlZalmenia.theSoket = "1" Then
-                                    url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                                    url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                                 Else
-                                    url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                                    url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                                 End If
 
                                 c.Headers.Add("Content-Type", "binary/octet-stream")
-                                Dim mdata As Byte() = c.UploadFile(url, "POST", stringFN)
+                                Dim mdata As Byte() = c.UploadFile(url, "POST", saveFileName)
                                 theResp = System.Text.Encoding.ASCII.GetString(mdata).Trim
                                 If theResp.Trim <> "1" Then
                                     Addtrace("Attachments not processed. Upload check: " & theResp)
@@ -273,13 +273,13 @@ SkipIt:
 
 GotoNextAtt:
                 Next
-                Call SendAttList(mail1, stringMailID)
-                If tmpMailTyp = "1" Then
+                Call SendAttList(mail, mailId)
+                If buttonContent = "1" Then
                     Try
-                        tmpHTMLB = mail1.HTMLBody
+                        tmpHTMLB = mail.HTMLBody
                         Dim tmpSW As System.IO.StreamWriter
                         tmpSW = System.IO.File.CreateText(mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
-                        tmpSW.WriteLine(mail1.HTMLBody)
+                        tmpSW.WriteLine(mail.HTMLBody)
                         tmpSW.Close()
                     Catch ex As Exception
                         MessageBox.Show("Error occured while saving mail content. ", "Zalmenia")
@@ -289,9 +289,9 @@ GotoNextAtt:
                     Dim theRes As String
                     Try
                         If mdlZalmenia.theSoket = "1" Then
-                            url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                            url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                         Else
-                            url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                            url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                         End If
                         c.Headers.Add("Content-Type", "binary/octet-stream")
                         Dim mdata As Byte() = c.UploadFile(url, "POST", mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
@@ -314,12 +314,12 @@ GotoNextAtt:
 
                 End If
 
-                If tmpMailTyp = "0" Then
+                If buttonContent = "0" Then
                     Try
-                        tmpHTMLB = mail1.HTMLBody
+                        tmpHTMLB = mail.HTMLBody
                         Dim tmpSW As System.IO.StreamWriter
                         tmpSW = System.IO.File.CreateText(mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
-                        tmpSW.WriteLine(mail1.HTMLBody)
+                        tmpSW.WriteLine(mail.HTMLBody)
                         tmpSW.Close()
                     Catch ex As Exception
                         MessageBox.Show("Error occured while saving mail content. ", "Zalmenia")
@@ -329,9 +329,9 @@ GotoNextAtt:
                     Dim theRes As String
                     Try
                         If mdlZalmenia.theSoket = "1" Then
-                            url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                            url = "https://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                         Else
-                            url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                            url = "http://" & strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                         End If
                         c.Headers.Add("Content-Type", "binary/octet-stream")
                         Dim mdata As Byte() = c.UploadFile(url, "POST", mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
@@ -357,14 +357,14 @@ GotoNextAtt:
             Try
 
                 Dim popupStr As String = ""
-                If mail1.MessageClass.Contains("IPM.Note") Then
+                If mail.MessageClass.Contains("IPM.Note") Then
 
-                    popupStr = CreateLink(part(0), mail1)
+                    popupStr = CreateLink(part(0), mail)
 
 
                     If popupStr <> "" And popupStr IsNot Nothing Then
-                        popupStr = popupStr & "&mailId=" & stringMailID & "&cntFlag=" & tmpMailTyp
-                        If tmpMailTyp = "1" Then
+                        popupStr = popupStr & "&mailId=" & mailId & "&cntFlag=" & buttonContent
+                        If buttonContent = "1" Then
 
 
                             If mdlZalmenia.FrameWidth <> "" Then
@@ -379,38 +379,38 @@ GotoNextAtt:
                                         System.IO.File.Delete(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php")
                                     End If
                                     System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", "<?php " & vbCrLf)
-                                    Dim tmpToEmList As String = GetRecipientsFromMail(mail1)
+                                    Dim mailToCcStr As String = GetRecipientsFromMail(mail)
 
-                                    If tmpToEmList <> "" Then
-                                        System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", tmpToEmList)
+                                    If mailToCcStr <> "" Then
+                                        System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", mailToCcStr)
                                     End If
-                                    Dim tmpRcpt As String = CurrentExplorer.Session.CurrentUser.AddressEntry.Address
-                                    Dim tmpsmName = mail1.SenderName
+                                    Dim currentUserAddress As String = CurrentExplorer.Session.CurrentUser.AddressEntry.Address
+                                    Dim senderName = mail.SenderName
 
-                                    If tmpsmName <> "" Then
+                                    If senderName <> "" Then
 
-                                        popupStr = popupStr & "&email_fname=" & Uri.EscapeDataString(tmpsmName)
+                                        popupStr = popupStr & "&email_fname=" & Uri.EscapeDataString(senderName)
 
                                     End If
-                                    If tmpRcpt <> "" Then
-                                        System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", "$email_rcpts='" & EscapePhpString(tmpRcpt) & "';")
+                                    If currentUserAddress <> "" Then
+                                        System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", "$email_rcpts='" & EscapePhpString(currentUserAddress) & "';")
                                     End If
                                     System.IO.File.AppendAllText(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php", vbCrLf & "?> ")
 
                                     Dim url As String = ""
                                     Dim c As New System.Net.WebClient
-                                    Dim theStrr As String = ""
+                                    Dim detailsOutput As String = ""
                                     Try
 
                                         If strUrl <> "" Then
                                             If mdlZalmenia.theSoket = "1" Then
-                                                url = "https://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                                                url = "https://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                                             Else
-                                                url = "http://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & stringMailID
+                                                url = "http://" & mdlZalmenia.strUrl & "/zalmenia/outlook/file_upload.php?mailId=" & mailId
                                             End If
                                             c.Headers.Add("Content-Type", "binary/octet-stream")
                                             Dim mdata As Byte() = c.UploadFile(url, "POST", mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php")
-                                            theStrr = System.Text.Encoding.UTF8.GetString(mdata, 0, mdata.Length).Trim
+                                            detailsOutput = System.Text.Encoding.UTF8.GetString(mdata, 0, mdata.Length).Trim
                                         Else
                                             MsgBox("Please provide valid URL in the Options pop-up", MsgBoxStyle.Information, "Zalmenia")
                                             Exit Try
@@ -418,7 +418,7 @@ GotoNextAtt:
                                     Catch ex As Exception
                                         MessageBox.Show("Error while sending emails to server." & vbCrLf & "Details: " & ex.Message, "Zalmenia")
                                         Addtrace("Error while sending emails addrs. Details: " & ex.Message)
-                                        If theStrr <> "" Then Addtrace("WebClient Output: " & theStrr)
+                                        If detailsOutput <> "" Then Addtrace("WebClient Output: " & detailsOutput)
                                     Finally
                                         Try
                                             If System.IO.File.Exists(mdlZalmenia.tmpFldr & "\Zalmenia\mail_details.php") Then
@@ -442,7 +442,7 @@ GotoNextAtt:
 
                         Try
                             rMail = New Redemption.SafeMailItem
-                            rMail.Item = mail1
+                            rMail.Item = mail
                             Dim internetHeader = ""
                             Try
                                 internetHeader = rMail(8192030)
@@ -930,7 +930,7 @@ GotoNextAtt:
         Dim tmpRcvTime1 As String = ""
         Dim tmpRcvTime2 As String = ""
         Dim tmpRecord As String = ""
-        Dim CcmSTR As String = ""
+        Dim ccList As String = ""
         ' "#################   Getting to addresses  ########################"
 
         ' "#################   Getting CC addresses  ########################"
@@ -941,7 +941,7 @@ GotoNextAtt:
                 If olRcp.Item(i).Type = Outlook.OlMailRecipientType.olTo Then
                     toList += olRcp.Item(i).AddressEntry.Address & ";"
                 ElseIf olRcp.Item(i).Type = Outlook.OlMailRecipientType.olCC Then
-                    CcmSTR += olRcp.Item(i).Address & ";"
+                    ccList += olRcp.Item(i).Address & ";"
                 End If
             Next
             If toList <> "" Then
@@ -953,11 +953,11 @@ GotoNextAtt:
 
 
             End If
-            If CcmSTR <> "" Then
-                If CcmSTR(CcmSTR.Length - 1) = ";" Then
-                    CcmSTR = CcmSTR.Substring(0, CcmSTR.Length - 1)
+            If ccList <> "" Then
+                If ccList(ccList.Length - 1) = ";" Then
+                    ccList = ccList.Substring(0, ccList.Length - 1)
                 End If
-                tmpRecord += "$email_cc='" & EscapePhpString(CcmSTR) & "'; " & vbCrLf
+                tmpRecord += "$email_cc='" & EscapePhpString(ccList) & "'; " & vbCrLf
 
             End If
             tmpRcvTime1 = olMail.ReceivedTime.ToString("D")
@@ -977,7 +977,7 @@ GotoNextAtt:
     End Function
 
 
-    Private Function CreateLink(ByVal Ctlid As String, ByVal tmpMailItem As Outlook.MailItem) As String
+    Private Function CreateLink(ByVal Ctlid As String, ByVal mailItem As Outlook.MailItem) As String
         Dim urltosend As String = ""
         Dim attchmnts As String = ""
         Dim emode As String = "IN"
@@ -987,10 +987,10 @@ GotoNextAtt:
         Try
 
             Dim safeMail = CreateObject("Redemption.SafeMailItem")
-            safeMail.Item = tmpMailItem
+            safeMail.Item = mailItem
             Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
             tmpEmail = safeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
-            With tmpMailItem
+            With mailItem
                 tmpSUBJ = .Subject
                 tmpSName = .SenderName
             End With
@@ -1024,7 +1024,7 @@ GotoNextAtt:
                 tmpSUBJ = tmpSUBJ.Replace("""", "$qt$")
             End If
             If chkattach = False Then
-                For Each atmt As Outlook.Attachment In tmpMailItem.Attachments
+                For Each atmt As Outlook.Attachment In mailItem.Attachments
                     If attchmnts = "" Then
                         attchmnts = atmt.FileName.Replace(" ", "_").Replace("'", "$$$")
                     Else
