@@ -423,9 +423,7 @@ Public Class Core
 
     End Sub
     Public Shared Sub SaveCurrentDocument()
-        Dim req As Net.HttpWebRequest
         Dim url, location, tempFilename, servertempfilename As String
-        Dim result As Object = Nothing
         servertempfilename = ""
         'get the url to upload the file
 
@@ -739,7 +737,6 @@ Public Class Core
         Dim resps As New ArrayList
         Dim uploadFile As String = ""
         Dim zalmeniaServerData() As ZalmeniaServerData
-        Dim xmlDoc As XmlDocument
         Dim appointmentNodes As XmlNodeList
         If xmlElementName = "contact" Then
             'Local Contacts to Zalmenia logic

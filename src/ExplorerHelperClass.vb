@@ -15,7 +15,6 @@ Public Class ExplorerHelperClass
 
         Dim insWrap As New ExplorerColWrapper
         Dim sRetVal As String
-        Dim blnItemExists As Object
 
         ' Errors are skipped from here on, so a failing Add still returns the key and advances the
         ' counter.
@@ -35,7 +34,6 @@ Public Class ExplorerHelperClass
 
         intID = intID + 1
         insWrap = Nothing
-        blnItemExists = Nothing
     End Function
 
     Public Sub KillExpl(ByVal intID As Integer, ByVal inspWrap As ExplorerColWrapper)

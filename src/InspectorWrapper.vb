@@ -7,7 +7,6 @@ Imports System.Text
 Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
-Imports LanteRa.FTP_GlbVars
 Imports LanteRa.Core
 Imports Redemption
 Imports System.Runtime.InteropServices
@@ -268,12 +267,8 @@ Partial Public Class InspectorWrapper
             Else
                 apmid = ""
             End If
-            Dim theCurrenSub As String
-            Dim currMail As Outlook.MailItem = OpenedMailItem
-            theCurrenSub = ""
             theAddress = getAddress()
             theCurrentUser = G_F_GetCurrentUser()
-            currMail = Nothing
 
             For Each Atmnts As Outlook.Attachment In appInfo.OutlookApp.ActiveInspector.CurrentItem.Attachments
                 Addtrace("Attachment is - " & Atmnts.FileName.Replace(" ", "_"))
@@ -516,12 +511,8 @@ Partial Public Class InspectorWrapper
         End If
 
         Dim redSafeMail As Object
-        Dim MailObject As Object
-        Dim currMail As Object
-        MailObject = CurrentInsp.CurrentItem
         redSafeMail = CreateObject("Redemption.SafeMailItem")
-        currMail = MailObject
-        redSafeMail.Item = currMail
+        redSafeMail.Item = CurrentInsp.CurrentItem
         Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
 
         theEmailID = redSafeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
@@ -540,11 +531,9 @@ Partial Public Class InspectorWrapper
 
             Dim theSepFields() As String
             theSepFields = Ctrl.Tag.ToString.Split(New Char() {CChar(":")})
-            Dim onlyName As Boolean = False
 
             If theSepFields(0) = "1001" OrElse theSepFields(0) = "1002" OrElse theSepFields(0) = "1003" Then
                 buttonContent = 1
-                onlyName = True
             End If
             If theSepFields(0) = "1004" Then
                 buttonContent = 2
@@ -813,7 +802,6 @@ attSkip:
                             Else
                                 atUrl = atUrl & "&PWidth=800"
                             End If
-                            Dim mailRecipStr As String = ""
                             Try
                                 If System.IO.File.Exists(tmpFldr & "\Zalmenia\mail_details.php") Then
                                     System.IO.File.Delete(tmpFldr & "\Zalmenia\mail_details.php")
@@ -1111,13 +1099,9 @@ attSkip4:
         Try
             RstrLink = ""
             apmid = ""
-            Dim thisIns1 As Object
             Dim redSafeMail As Object
-            Dim currMail As Object
-            thisIns1 = CurrentInsp.CurrentItem
             redSafeMail = CreateObject("Redemption.SafeMailItem")
-            currMail = thisIns1
-            redSafeMail.Item = currMail
+            redSafeMail.Item = CurrentInsp.CurrentItem
             Dim PR_SENT_REPRESENTING_EMAIL_ADDRESS As Integer = &H65001E
             theAddress = redSafeMail.Fields(PR_SENT_REPRESENTING_EMAIL_ADDRESS)
 

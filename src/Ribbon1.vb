@@ -117,7 +117,6 @@ Public Class Ribbon1
         Dim mailId As String = ""
         Dim buttonContent As String = ""
         Dim theEmailID As String = ""
-        Dim tmpHTMLB As String
         Dim popframe As frmBrowser
         Dim mail As Microsoft.Office.Interop.Outlook.MailItem
         If control.Context.ToString = "Microsoft.Office.Interop.Outlook.ExplorerClass" Then
@@ -276,7 +275,6 @@ GotoNextAtt:
                 Call SendAttList(mail, mailId)
                 If buttonContent = "1" Then
                     Try
-                        tmpHTMLB = mail.HTMLBody
                         Dim tmpSW As System.IO.StreamWriter
                         tmpSW = System.IO.File.CreateText(mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
                         tmpSW.WriteLine(mail.HTMLBody)
@@ -316,7 +314,6 @@ GotoNextAtt:
 
                 If buttonContent = "0" Then
                     Try
-                        tmpHTMLB = mail.HTMLBody
                         Dim tmpSW As System.IO.StreamWriter
                         tmpSW = System.IO.File.CreateText(mdlZalmenia.tmpFldr & "\Zalmenia\message.html")
                         tmpSW.WriteLine(mail.HTMLBody)
@@ -853,16 +850,8 @@ GotoNextAtt:
     Private Function SendAttList(ByVal olMail As Outlook.MailItem, ByVal theEntryId As String) As String
         Dim attFile As String = mdlZalmenia.tmpFldr & "\Zalmenia\atmt_details.php"
         Dim attStr As String = ""
-        Dim tmpTime As String = ""
-        Dim tmpStr As String = ""
         'Write mail info in attach_details.xml,
         '-- info - email details for POP-UP, attached files listing for attachments tab and fetching current record in BuildCall
-        Dim tmpTim2 = olMail.ReceivedTime.ToString("D")
-        Dim tmpTim3 = olMail.ReceivedTime.ToString("t")
-        tmpTime = tmpTim2 & " " & tmpTim3 & ";"
-
-        tmpStr = tmpStr & "$email_time='" & tmpTime & "'; " & vbCrLf
-
 
         For Each myatt As Outlook.Attachment In olMail.Attachments
             If attStr = "" Then
@@ -1161,8 +1150,8 @@ GotoNextAtt:
     Private Sub CurrentExplorer_SelectionChange() Handles CurrentExplorer.SelectionChange
         Try
             Dim mySel As Selection = Me.CurrentExplorer.Selection
-            Dim selcount As Boolean = If(mySel.Count = 1 AndAlso mySel.Item(1).MessageClass.Contains("IPM.Note"), True, False)
-            disableButtons = If(selcount, False, True)
+            Dim oneMailSelected As Boolean = mySel.Count = 1 AndAlso mySel.Item(1).MessageClass.Contains("IPM.Note")
+            disableButtons = Not oneMailSelected
             ribbon.Invalidate()
 
         Catch ex As Exception
@@ -1174,8 +1163,8 @@ GotoNextAtt:
 
     Private Sub CurrentExplorer_FolderSwitch() Handles CurrentExplorer.FolderSwitch
 
-        Dim ret As Boolean = If(CurrentExplorer.CurrentFolder.Items.Count = 1 AndAlso CurrentExplorer.CurrentFolder.Items.Item(1).MessageClass.Contains("IPM.Note"), True, False)
-        disableButtons = If(ret, False, True)
+        Dim oneMailInFolder As Boolean = CurrentExplorer.CurrentFolder.Items.Count = 1 AndAlso CurrentExplorer.CurrentFolder.Items.Item(1).MessageClass.Contains("IPM.Note")
+        disableButtons = Not oneMailInFolder
 
     End Sub
 

@@ -9,8 +9,6 @@ Class RibbonButtons
     ''' becomes the button's Profile.
     ''' </summary>
     Sub Add(label As String, id As String, Optional mode As String = "s")
-        Dim doIt As Boolean = mode <> "s"
-
         _buttons.Add(New RibbonButton(label, id, mode))
 
     End Sub

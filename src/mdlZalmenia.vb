@@ -129,7 +129,6 @@ Module mdlZalmenia
         On Error Resume Next
         Dim fNum As Integer
         Dim errNum As Integer
-        Dim filePath As String
         'Try to open the file and lock it using OpenShare.LockRead
         fNum = FreeFile()
         FileOpen(fNum, fileName, OpenMode.Input, OpenAccess.Default, OpenShare.LockRead)
@@ -214,7 +213,6 @@ Module mdlZalmenia
     Function GetSenderEmailAddress(ByVal olMailItem As Microsoft.Office.Interop.Outlook.MailItem) As String
         Dim RdoAddrEntry As Redemption.AddressEntry
         Dim RDoSafeMailItem As Redemption.SafeMailItem
-        Dim myEmailAddress As String
         Dim senderAdd As String = ""
         Dim tempAdd As String = ""
         RdoAddrEntry = Nothing
@@ -227,7 +225,7 @@ Module mdlZalmenia
             RdoAddrEntry = RDoSafeMailItem.Sender
             If Not RdoAddrEntry Is Nothing Then
                 If tempAdd = "SMTP" Then
-                    'Sender Email address is in proper SMTP form. So simply assign the value to "myEmailAddress"
+                    'Sender Email address is in proper SMTP form. So simply assign the value to "senderAdd"
                     senderAdd = RdoAddrEntry.Address
                 ElseIf tempAdd = "EX" Then
                     ' Sender Email address is in Exchange Server format, Convert it to SMTP before passing it to the webserver.
