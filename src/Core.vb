@@ -387,7 +387,7 @@ Public Class Core
             Throw New Exception("Authentication data is missing. You need to save the application authentication settings first.")
         End If
         Dim userData As UserInfo = userInformation
-        Dim conrepserver As String = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & _
+        Dim uploadUrl As String = If(sec_soket = "1", "https://", "http://") & userData.URL & "/zalmenia/outlook/file_upload.php?user=" & Uri.EscapeDataString(userData.User) & "&cmpcd=" & Uri.EscapeDataString(userData.CompanyID) & "&okey=" & Uri.EscapeDataString(userData.Password) & _
                         "&populate_contacts=1&contacts_xml=contact.xml"
         userData = Nothing
 
@@ -410,7 +410,7 @@ Public Class Core
             Dim tempfile As String = TempFolderPath & "\contact.xml"
             My.Computer.FileSystem.WriteAllText(tempfile, xmlstr, False)
             Dim wc As New WebClient()
-            Dim bytes As Byte() = wc.UploadFile(conrepserver, "POST", tempfile)
+            Dim bytes As Byte() = wc.UploadFile(uploadUrl, "POST", tempfile)
             Dim res As String = System.Text.Encoding.ASCII.GetString(bytes).Trim()
             If Not res = "1" Then
                 ShowMessage("Could not Save the contact to Zalmenia: " & res, True)
@@ -652,9 +652,9 @@ Public Class Core
         Dim url As String
         url = If(sec_soket = "1", "https://", "http://") & strUrl & strUrlFromXml & "emode=SCHEDULED_EVENTS&cmpcd=" & Uri.EscapeDataString(cmpcd) & "&uname=" & Uri.EscapeDataString(uname) & "&pkey=" & Uri.EscapeDataString(pkey) & "&olk_profile=1"
         downloadeventxmlfile = 1
-        CFD = 1 'CFD = calling from within module
-        Dim plc As New LanteRa.frmBrowser
-        plc.NavToXmlPage(url)
+        SettingsChanged = 1
+        Dim browser As New LanteRa.frmBrowser
+        browser.NavToXmlPage(url)
 
         Dim outlookApplication As Outlook.Application
         Dim outlookAppointmentItem As Outlook.AppointmentItem
@@ -667,22 +667,22 @@ Public Class Core
             xmlEventDocument.Load(CUAppDATA + "\Zalmenia\Scheduled_events.xml")
             xmlAppointmentsNodes = xmlEventDocument.SelectNodes("//appointments/appointment")
             Try
-                For Each event_1 As XmlNode In xmlAppointmentsNodes
+                For Each eventNode As XmlNode In xmlAppointmentsNodes
                     'note the various indexes of the nodes in the next set of code
                     'note also the child nodes need to be inserted before the parent nodes
                     outlookAppointmentItem = outlookApplication.CreateItem(Outlook.OlItemType.olAppointmentItem)
-                    If (event_1.ChildNodes(6).InnerText = "add") Then
-                        outlookAppointmentItem.Subject = event_1.ChildNodes(1).InnerText
-                        outlookAppointmentItem.Body = event_1.ChildNodes(2).InnerText
-                        outlookAppointmentItem.Location = event_1.ChildNodes(3).InnerText
-                        outlookAppointmentItem.Start = CDate(event_1.ChildNodes(4).InnerText)
-                        outlookAppointmentItem.End = CDate(event_1.ChildNodes(5).InnerText)
-                    ElseIf (event_1.ChildNodes(6).InnerText = "update") Then
-                        outlookAppointmentItem.Subject = event_1.ChildNodes(1).InnerText
-                        outlookAppointmentItem.Body = event_1.ChildNodes(2).InnerText
-                        outlookAppointmentItem.Location = event_1.ChildNodes(3).InnerText
-                        outlookAppointmentItem.Start = CDate(event_1.ChildNodes(4).InnerText)
-                        outlookAppointmentItem.End = CDate(event_1.ChildNodes(5).InnerText)
+                    If (eventNode.ChildNodes(6).InnerText = "add") Then
+                        outlookAppointmentItem.Subject = eventNode.ChildNodes(1).InnerText
+                        outlookAppointmentItem.Body = eventNode.ChildNodes(2).InnerText
+                        outlookAppointmentItem.Location = eventNode.ChildNodes(3).InnerText
+                        outlookAppointmentItem.Start = CDate(eventNode.ChildNodes(4).InnerText)
+                        outlookAppointmentItem.End = CDate(eventNode.ChildNodes(5).InnerText)
+                    ElseIf (eventNode.ChildNodes(6).InnerText = "update") Then
+                        outlookAppointmentItem.Subject = eventNode.ChildNodes(1).InnerText
+                        outlookAppointmentItem.Body = eventNode.ChildNodes(2).InnerText
+                        outlookAppointmentItem.Location = eventNode.ChildNodes(3).InnerText
+                        outlookAppointmentItem.Start = CDate(eventNode.ChildNodes(4).InnerText)
+                        outlookAppointmentItem.End = CDate(eventNode.ChildNodes(5).InnerText)
                     Else
                         Continue For
                     End If
@@ -847,12 +847,12 @@ Public Class Core
             Dim operation As String = zalmeniaServerData(i).GetValue("operation")
             Dim appointment As Outlook.AppointmentItem = Nothing
             Dim task As Outlook.TaskItem = Nothing
-            Dim additionaloutlookitem As Outlook.ContactItem = Nothing
+            Dim contact As Outlook.ContactItem = Nothing
             If operation = "add" Then 'the element is to be added
                 If opMode = OperationMode.Appointments Then
                     appointment = appInfo.OutlookApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
                 ElseIf opMode = OperationMode.Contacts Then
-                    additionaloutlookitem = appInfo.OutlookApp.CreateItem(Outlook.OlItemType.olContactItem)
+                    contact = appInfo.OutlookApp.CreateItem(Outlook.OlItemType.olContactItem)
                 End If
                 Dim dataList As XmlNodeList = zalmeniaServerData(i).DataList
                 For j As Integer = 0 To dataList.Count - 1
@@ -864,14 +864,14 @@ Public Class Core
                             If opMode = OperationMode.Appointments Then
                                 it = appointment.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText)
                             ElseIf opMode = OperationMode.Contacts Then
-                                it = additionaloutlookitem.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText, True)
+                                it = contact.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText, True)
                             End If
                             it.Value = args(0)
                         Else
                             If opMode = OperationMode.Appointments Then
                                 appointment.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, appointment, args)
                             ElseIf opMode = OperationMode.Contacts Then
-                                additionaloutlookitem.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, additionaloutlookitem, args)
+                                contact.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, contact, args)
                             End If
                         End If
                     End If
@@ -879,7 +879,7 @@ Public Class Core
                 If opMode = OperationMode.Appointments Then
                     appointment.Save()
                 ElseIf opMode = OperationMode.Contacts Then
-                    additionaloutlookitem.Save()
+                    contact.Save()
                 End If
             ElseIf operation = "update" Then
                 Dim eventID As String = zalmeniaServerData(i).GetValue(zalmeniaServerDataKey)
@@ -889,7 +889,7 @@ Public Class Core
                     If opMode = OperationMode.Appointments Then
                         appointment = outlookClientDataFolder.Items(pos)
                     ElseIf opMode = OperationMode.Contacts Then
-                        additionaloutlookitem = outlookClientDataFolder.Items(pos)
+                        contact = outlookClientDataFolder.Items(pos)
                     End If
                     For j As Integer = 0 To zalmeniaServerData(i).DataList.Count - 1
                         Dim field As String = zalmeniaServerData(i).DataList.Item(j).Name
@@ -900,14 +900,14 @@ Public Class Core
                                 If opMode = OperationMode.Appointments Then
                                     it = appointment.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText)
                                 ElseIf opMode = OperationMode.Contacts Then
-                                    it = additionaloutlookitem.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText, True)
+                                    it = contact.ItemProperties.Add(zalmeniaServerDataKey, Outlook.OlUserPropertyType.olText, True)
                                 End If
                                 it.Value = args(0)
                             Else
                                 If opMode = OperationMode.Appointments Then
                                     appointment.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, appointment, args)
                                 ElseIf opMode = OperationMode.Contacts Then
-                                    additionaloutlookitem.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, additionaloutlookitem, args)
+                                    contact.GetType.InvokeMember(field, System.Reflection.BindingFlags.SetProperty, Nothing, contact, args)
                                 End If
                             End If
                         End If
@@ -915,7 +915,7 @@ Public Class Core
                     If opMode = OperationMode.Appointments Then
                         appointment.Save()
                     ElseIf opMode = OperationMode.Contacts Then
-                        additionaloutlookitem.Save()
+                        contact.Save()
                     End If
                 End If
             ElseIf operation = "delete" Then

@@ -13,42 +13,42 @@ Public Class ExplorerHelperClass
 
     Public Function AddExp(ByVal Explorer As Microsoft.Office.Interop.Outlook.Explorer) As String
 
-        Dim insWrap As New ExplorerColWrapper
+        Dim explWrap As New ExplorerColWrapper
         Dim sRetVal As String
 
         ' Errors are skipped from here on, so a failing Add still returns the key and advances the
         ' counter.
         On Error Resume Next
 
-        insWrap.Explorer = Explorer
-        insWrap.Key = intID
+        explWrap.Explorer = Explorer
+        explWrap.Key = intID
 
         ' The key is the counter as text: the first call gives "0", the next "1".
         sRetVal = CStr(intID)
 
-        ExplorerList.Add(insWrap, sRetVal)
+        ExplorerList.Add(explWrap, sRetVal)
 
-        ExplorerList.Item(sRetVal) = insWrap
+        ExplorerList.Item(sRetVal) = explWrap
 
         AddExp = sRetVal
 
         intID = intID + 1
-        insWrap = Nothing
+        explWrap = Nothing
     End Function
 
-    Public Sub KillExpl(ByVal intID As Integer, ByVal inspWrap As ExplorerColWrapper)
+    Public Sub KillExpl(ByVal intID As Integer, ByVal closedWrap As ExplorerColWrapper)
 
-        Dim insWrap As ExplorerColWrapper
+        Dim explWrap As ExplorerColWrapper
 
         Try
 
-            insWrap = ExplorerList.Item(CStr(intID))
+            explWrap = ExplorerList.Item(CStr(intID))
 
-            If Not insWrap Is Nothing Then
+            If Not explWrap Is Nothing Then
 
                 ' Removal needs the same wrapper object, not just the key; a different wrapper
                 ' stored under that key stays in the list.
-                If insWrap Is inspWrap Then
+                If explWrap Is closedWrap Then
 
                     ExplorerList.Remove(CStr(intID))
 
@@ -56,7 +56,7 @@ Public Class ExplorerHelperClass
 
             End If
 
-            insWrap = Nothing
+            explWrap = Nothing
 
         Catch ex As Exception
             mdlZalmenia.Addtrace("Error while Killing Explorer. Details: " & ex.Message)

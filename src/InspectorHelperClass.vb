@@ -27,7 +27,7 @@ Public Class InspectorWrapperCollection
 
     End Property
 
-    Public ReadOnly Property keys() As ICollection
+    Public ReadOnly Property values() As ICollection
 
         Get
             Return Dictionary.Values

@@ -160,10 +160,10 @@ Partial Public Class InspectorWrapper
                 Return 1
             End If
 
-        Catch eee As Exception
+        Catch ex As Exception
 
-            MessageBox.Show("Could not process(CD) mail message/attachment(s)." & vbNewLine & eee.Message)
-            Addtrace("Error while Checking Dir. Details: " & eee.Message)
+            MessageBox.Show("Could not process(CD) mail message/attachment(s)." & vbNewLine & ex.Message)
+            Addtrace("Error while Checking Dir. Details: " & ex.Message)
         End Try
         Return 0
     End Function
@@ -268,7 +268,7 @@ Partial Public Class InspectorWrapper
                 apmid = ""
             End If
             theAddress = getAddress()
-            theCurrentUser = G_F_GetCurrentUser()
+            theCurrentUser = GetCurrentUser()
 
             For Each Atmnts As Outlook.Attachment In appInfo.OutlookApp.ActiveInspector.CurrentItem.Attachments
                 Addtrace("Attachment is - " & Atmnts.FileName.Replace(" ", "_"))
@@ -303,7 +303,7 @@ Partial Public Class InspectorWrapper
             optFm.ShowDialog()
             optFm = Nothing
 
-            If CFD = 1 Then
+            If SettingsChanged = 1 Then
                 If RemoveToolbar() Then
                     If ReadXml() Then
                         CreateToolbarForReadMail(CurrentInsp)
@@ -312,7 +312,7 @@ Partial Public Class InspectorWrapper
                         Addtrace("Config.xml read file error thrown by wrapper.")
                     End If
                 End If
-                CFD = 0
+                SettingsChanged = 0
             End If
         Catch ex As Exception
             Addtrace("ERROR OCCURED WHILE OptionButton_Click" & ex.Message)
@@ -485,9 +485,9 @@ Partial Public Class InspectorWrapper
                 Dim configDoc As New XmlDocument
                 configDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
                 theSoket = configDoc.SelectSingleNode("//sec_soket").InnerText
-            Catch eex As Exception
-                MessageBox.Show("Error while reading GetCreds: " & eex.Message & vbNewLine & eex.StackTrace, "Zalmenia")
-                Addtrace("Error while GetCreds: " & eex.Message)
+            Catch ex As Exception
+                MessageBox.Show("Error while reading GetCreds: " & ex.Message & vbNewLine & ex.StackTrace, "Zalmenia")
+                Addtrace("Error while GetCreds: " & ex.Message)
             End Try
 
         End If
@@ -585,10 +585,10 @@ Partial Public Class InspectorWrapper
                         web.Headers.Add("Content-Type", "binary/octet-stream")
 
                         Dim result() As Byte
-                        Dim lparmns() As Byte
+                        Dim postData() As Byte
 
-                        lparmns = System.Text.Encoding.ASCII.GetBytes("mailId=" & mailId & "&fileCheck=1")
-                        result = web.UploadData(aUrl, "POST", lparmns)
+                        postData = System.Text.Encoding.ASCII.GetBytes("mailId=" & mailId & "&fileCheck=1")
+                        result = web.UploadData(aUrl, "POST", postData)
                         getFolderExists = System.Text.Encoding.ASCII.GetString(result).Trim()
 
                     Else
@@ -701,9 +701,9 @@ attSkip:
                         Try
                             Dim webMsg As New Net.WebClient
 
-                            Dim cdr = tmpFldr & "\Zalmenia\"
+                            Dim tempDir = tmpFldr & "\Zalmenia\"
 
-                            strOLMsg = cdr & CurrentInsp.CurrentItem.Subject.Replace(" ", "_").Replace("%", "_").Replace("#", "_").Replace("#", "_").Replace("$", "_").Replace("&", "_").Replace("*", "_").Replace("!", "_").Replace(":", "_").Replace("/", "_").Replace("\", "_").Replace("|", "_").Replace("@", "_").Replace("<", "_").Replace(">", "_").Replace("+", "_").Replace("-", "_").Replace("'", "_").Replace("(", "_").Replace(")", "_").Replace("{", "_").Replace("}", "_").Replace("[", "_").Replace("]", "_").Replace("?", "_").Replace("""", "_") & ".msg"
+                            strOLMsg = tempDir & CurrentInsp.CurrentItem.Subject.Replace(" ", "_").Replace("%", "_").Replace("#", "_").Replace("#", "_").Replace("$", "_").Replace("&", "_").Replace("*", "_").Replace("!", "_").Replace(":", "_").Replace("/", "_").Replace("\", "_").Replace("|", "_").Replace("@", "_").Replace("<", "_").Replace(">", "_").Replace("+", "_").Replace("-", "_").Replace("'", "_").Replace("(", "_").Replace(")", "_").Replace("{", "_").Replace("}", "_").Replace("[", "_").Replace("]", "_").Replace("?", "_").Replace("""", "_") & ".msg"
 
                             CurrentInsp.CurrentItem.SaveAs(strOLMsg, Outlook.OlSaveAsType.olMSGUnicode)
 

@@ -25,7 +25,7 @@ Public Class ZalmeniaAbout
 
     Private Sub Send_log_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Send_log.Click
         Send_log.Enabled = False
-        Dim mAtta As Outlook.Application = New Outlook.Application
+        Dim outlookApp As Outlook.Application = New Outlook.Application
         Try
             Dim TraceFileName As String = CUAppDATA & "\Zalmenia\ZalmeniaTrace.txt"
             MsgBox("TraceFile :" & TraceFileName)
@@ -47,7 +47,7 @@ Public Class ZalmeniaAbout
                             MessageBoxButtons.OK, _
                             MessageBoxIcon.Information)
                 Dim mail As Outlook.MailItem
-                mail = mAtta.CreateItem(Outlook.OlItemType.olMailItem)
+                mail = outlookApp.CreateItem(Outlook.OlItemType.olMailItem)
                 mail.Subject = "Zalmenia Plug-in Log"
                 Dim mailBody As String = "Hi" & vbCrLf & "Please find the attached log file after this mail."
                 mail.Body = mailBody

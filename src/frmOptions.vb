@@ -144,7 +144,7 @@ Public Class frmOptions
                 cmpcd = txtCompanyID.Text
 
                 mdlZalmenia.FrameWidth = frameWidthCombo.SelectedItem
-                CFD = 1
+                SettingsChanged = 1
                 PHeight = popupHeightCombo.SelectedItem
                 PWidth = popupWidthCombo.SelectedItem
 
@@ -198,7 +198,7 @@ Public Class frmOptions
                     frm.track(Me)
                     frm.Show()
                     frm.Visible = False
-                    CFD = 1
+                    SettingsChanged = 1
                 Catch ex As Exception
                     MessageBox.Show("Error occured while downloading XML file . ")
                     Addtrace("ConfDwnld URL : " & "http://" & strUrl & strUrlFromXml)
@@ -277,7 +277,7 @@ Public Class frmOptions
     End Sub
     Public Function CheckUser() As Boolean
         Dim result As String = ""
-        Dim strURL1 As String
+        Dim checkUrl As String
         Dim wc As New System.Net.WebClient()
 
         strURL = Me.txtZalmeniaURL.Text
@@ -290,9 +290,9 @@ Public Class frmOptions
         End If
 
         Try
-            strURL1 = If(sec_soket = "1", "https://", "http://") & strURL & "/zalmenia/outlook/file_upload.php?accountCheck=1&userAccount=1" & "&user=" & Uri.EscapeDataString(Me.txtUserName.Text) & "&okey=" & Uri.EscapeDataString(Me.txtPassword.Text) & "&cmpcd=" & Uri.EscapeDataString(Me.txtCompanyID.Text)
+            checkUrl = If(sec_soket = "1", "https://", "http://") & strURL & "/zalmenia/outlook/file_upload.php?accountCheck=1&userAccount=1" & "&user=" & Uri.EscapeDataString(Me.txtUserName.Text) & "&okey=" & Uri.EscapeDataString(Me.txtPassword.Text) & "&cmpcd=" & Uri.EscapeDataString(Me.txtCompanyID.Text)
             wc.Headers.Add("Content-Type", "text/html")
-            result = wc.DownloadString(strURL1)
+            result = wc.DownloadString(checkUrl)
         Catch ex As Exception
             Addtrace("Output from CheckUser: " & result)
             Addtrace("Error in ChkUsr: " & ex.Message & ex.StackTrace)

@@ -17,7 +17,7 @@ Module mdlZalmenia
     Public ZalmeniaMailMessageClass As String = "IPM.Note.Zalmenia1"
     Public logSent As Boolean = False
     Public strUrlFromXml As String = "/zalmenia/outlook/email_in.php?"
-    Public CFD As Integer = 0 'Conn False Drive
+    Public SettingsChanged As Integer = 0
     Public DownloadXmlFile As Integer = 0
 
     Public downloadeventxmlfile As Integer = 0
@@ -190,7 +190,7 @@ Module mdlZalmenia
 
 
     ' Reference URL - http://www.outlookcode.com/codedetail.aspx?id=1028
-    Function G_F_GetCurrentUser() As String
+    Function GetCurrentUser() As String
         Dim oRDOSafeCurrentUser As New Redemption.SafeCurrentUser
         Dim outString As String
         Dim temp As String = ""
