@@ -5,23 +5,23 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ' The ribbon control and ribbon UI that Office hands to the callbacks.
 Public Class Ctl
     Implements IRibbonControl
-    Private ReadOnly I, T As String, C As Object
+    Private ReadOnly ControlId, ControlTag As String, ControlContext As Object
     Public Sub New(ByVal tag As String, ByVal context As Object, Optional ByVal id As String = "btn")
-        I = id : T = tag : C = context
+        ControlId = id : ControlTag = tag : ControlContext = context
     End Sub
     Public ReadOnly Property Id As String Implements IRibbonControl.Id
         Get
-            Return I
+            Return ControlId
         End Get
     End Property
     Public ReadOnly Property Tag As String Implements IRibbonControl.Tag
         Get
-            Return T
+            Return ControlTag
         End Get
     End Property
     Public ReadOnly Property Context As Object Implements IRibbonControl.Context
         Get
-            Return C
+            Return ControlContext
         End Get
     End Property
 End Class
@@ -87,7 +87,7 @@ Public Class Olk
     End Sub
 End Class
 
-Public Module H
+Public Module Harness
     Public ReadOnly Home As String = FileIO.SpecialDirectories.MyDocuments & "/Zalmenia"
     Public ReadOnly Tmp As String = LanteRa.mdlZalmenia.tmpFldr & "/Zalmenia"
     Public Data As String, Port As Integer

@@ -1,6 +1,6 @@
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' One short test for each job of PLAN.md, through the add-in as Outlook starts it.
+' One short test for each job of the add-in, through the add-in as Outlook starts it.
 Public Class JobTests
 
     <Fact> Public Sub Startup_PreparesFoldersCopiesConfigReadsSettingsWiresExplorer()
