@@ -10,15 +10,15 @@ Partial Public Class InspectorWrapper
         'No profile chosen, or the chosen one is not in the config: no action buttons, as on the ribbon
         If ZalmeniaButtonNavigator IsNot Nothing AndAlso ZalmeniaButtonNavigator.Count > 0 AndAlso ZalmeniaButtonNavigator(0).Name = "button" Then GenerateProfileButtons(ZalmeniaButtonNavigator)
 
-        OptionDropDown = toolbar.Controls.Add(MsoControlType.msoControlPopup, , , , True)
-        OptionDropDown.Caption = "Profiles"
+        ProfileDropDown = toolbar.Controls.Add(MsoControlType.msoControlPopup, , , , True)
+        ProfileDropDown.Caption = "Profiles"
         Dim profDoc As New XmlDocument
         profDoc.Load(CUAppDATA & "\Zalmenia\zalmenia_config.xml")
         Dim profiles As XmlNodeList = profDoc.SelectNodes("//outlookProfiles/profile")
         ReDim profileButtons(profiles.Count - 1)
         For i As Integer = 0 To profiles.Count - 1
             If profiles(i).ChildNodes.Count > 0 Then
-                profileButtons(i) = OptionDropDown.Controls.Add(MsoControlType.msoControlButton, , , , True)
+                profileButtons(i) = ProfileDropDown.Controls.Add(MsoControlType.msoControlButton, , , , True)
                 profileButtons(i).Caption = profiles(i).Attributes(1).Value
                 profileButtons(i).Tag = profiles(i).Attributes(1).Value
                 AddHandler profileButtons(i).Click, Sub(Ctrl As CommandBarButton, ByRef CancelDefault As Boolean) CreateProfileBar(Ctrl.Tag)

@@ -32,7 +32,7 @@ Partial Public Class InspectorWrapper
     Private strLink As String
     Private RstrLink As String
 
-    Private WithEvents OptionDropDown As CommandBarPopup
+    Private WithEvents ProfileDropDown As CommandBarPopup
     Private WithEvents zalmeniaCBControl As CommandBarControl
     Private optionsButton As CommandBarButton
     Private aboutButton As CommandBarButton
@@ -494,7 +494,7 @@ Partial Public Class InspectorWrapper
 
         Dim aUrl As String
         Dim ifFldrErr As Boolean = False
-        Dim ifUpldFiles As Boolean = False
+        Dim ifUpldErr As Boolean = False
         Dim ifAttErr As Boolean = False
         Dim buttonContent As String = ""
         Dim browserForm As frmBrowser = Nothing
@@ -678,7 +678,7 @@ attSkip:
                             Catch ex As Exception
                                 Addtrace("ERROR OCCURED WHILE UPLOADING ATTACHMENTS - " & ex.Message)
                                 Addtrace("Web Output: " & getFolderExists)
-                                ifUpldFiles = True
+                                ifUpldErr = True
 
                             Finally
                                 Try
@@ -960,7 +960,7 @@ attSkip4:
             If chkattach = True OrElse ifAttErr Then
                 logMessage = logMessage & "Error occured while getting attachments" & vbNewLine
             End If
-            If ifUpldFiles = True Then
+            If ifUpldErr = True Then
                 logMessage = logMessage & "Error occured while uploading attachments." & vbNewLine
             End If
             If Not logMessage = "" Then
@@ -969,7 +969,7 @@ attSkip4:
 
             ifFldrErr = False
             chkattach = False
-            ifUpldFiles = False
+            ifUpldErr = False
 
         End Try
 

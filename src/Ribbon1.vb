@@ -756,15 +756,15 @@ GotoNextAtt:
             tmpNode1 = Nothing
 
 
-            Dim mailNode As XmlNodeList
+            Dim actionButtonNodes As XmlNodeList
             If System.IO.File.Exists(CUAppDATA & "\Zalmenia\csaddin.xml") Then
                 Dim settingsDoc As New XmlDocument
                 settingsDoc.XmlResolver = Nothing
                 settingsDoc.Load(CUAppDATA & "\Zalmenia\csaddin.xml")
                 ProfileName = settingsDoc.SelectSingleNode("//Profile").InnerText
 
-                mailNode = GetProfileNode(ProfileName)
-                If Not mailNode Is Nothing Then
+                actionButtonNodes = GetProfileNode(ProfileName)
+                If Not actionButtonNodes Is Nothing Then
 
 
                     '' ----------------------------------------------------------------
@@ -784,7 +784,7 @@ GotoNextAtt:
                     tmpNode.AppendChild(tmpNode1)
                     tmpNode = tmpNode1
 
-                    For i As Integer = 0 To mailNode.Count - 1
+                    For i As Integer = 0 To actionButtonNodes.Count - 1
 
                         tmpNode1 = tmpDoc.CreateElement("button")
                         tmpAttr = tmpDoc.CreateAttribute("size")
@@ -792,15 +792,15 @@ GotoNextAtt:
                         tmpNode1.Attributes.Append(tmpAttr)
                         tmpAttr = Nothing
                         tmpAttr = tmpDoc.CreateAttribute("id")
-                        tmpAttr.Value = RemoveSpecialChars(mailNode(i).Attributes.GetNamedItem("label").Value)
+                        tmpAttr.Value = RemoveSpecialChars(actionButtonNodes(i).Attributes.GetNamedItem("label").Value)
                         tmpNode1.Attributes.Append(tmpAttr)
                         tmpAttr = Nothing
                         tmpAttr = tmpDoc.CreateAttribute("label")
-                        tmpAttr.Value = mailNode(i).Attributes.GetNamedItem("label").Value
+                        tmpAttr.Value = actionButtonNodes(i).Attributes.GetNamedItem("label").Value
                         tmpNode1.Attributes.Append(tmpAttr)
                         tmpAttr = Nothing
                         tmpAttr = tmpDoc.CreateAttribute("tag")
-                        tmpAttr.Value = mailNode(i).Attributes.GetNamedItem("id").Value & ":" & mailNode(i).Attributes.GetNamedItem("content").Value
+                        tmpAttr.Value = actionButtonNodes(i).Attributes.GetNamedItem("id").Value & ":" & actionButtonNodes(i).Attributes.GetNamedItem("content").Value
                         tmpNode1.Attributes.Append(tmpAttr)
                         tmpAttr = Nothing
                         tmpAttr = tmpDoc.CreateAttribute("onAction")
